@@ -1,0 +1,198 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace Galdatro
+{
+	/// <summary>
+	/// エフェクタとそのエフェクタに関連付けられたデータを保持します。
+	/// </summary>
+	internal sealed class EffectorInfo : DisposableObject
+	{
+		/// <summary>
+		/// エフェクタのインスタンスを保持します。
+		/// </summary>
+		private IEffector effector;
+
+		/// <summary>
+		/// 出力先のバッファのアドレスを保持します。
+		/// 既存のバッファのアドレスではなく、直接アタッチしたバッファのアドレスが入ります。
+		/// </summary>
+		private IntPtr effectOut;
+
+		/// <summary>
+		/// 入力バッファのインスタンスを保持します。
+		/// </summary>
+		private SampleBuffer inputBuffer;
+
+		/// <summary>
+		/// 出力バッファのインスタンスを保持します。
+		/// </summary>
+		private SampleBuffer outputBuffer;
+
+		/// <summary>
+		/// 読み込み可能な残りのバイト数を保持します。
+		/// </summary>
+		private int myReadableBytes;
+
+		/// <summary>
+		/// タイムスタンプを保持します。
+		/// </summary>
+		private TimeSpan myTicks;
+
+		/// <summary>
+		/// 作業用の入力領域のアドレスを保持します。
+		/// </summary>
+		private IntPtr mySrc;
+
+		/// <summary>
+		/// 入出力を行うメインのエフェクタであることを表します。
+		/// </summary>
+		/// <param name="effectorThis">エフェクタのインスタンス。</param>
+		/// <param name="inputBuffer">入力バッファのインスタンス。</param>
+		public EffectorInfo(IEffector effectorThis, SampleBuffer inputBuffer)
+		{
+			bool try0 = false;
+			try
+			{
+				ExceptionManager.ValidateNull(effectorThis, "effectorThis");
+				ExceptionManager.ValidateNull(inputBuffer, "inputBuffer");
+
+				this.myReadableBytes = 0;
+				this.myTicks = TimeSpan.Zero;
+
+				// A 64KB working input area is committed only for the main effector; the secondary
+				// constructor leaves mySrc at zero.
+				IntPtr src = MemoryManager.Commit(0x10000);
+				this.mySrc = src;
+				this.effector = effectorThis;
+				// effectOut holds one full effector output, so MaxOutputBytes must be positive for
+				// the commit to succeed.
+				IntPtr effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
+				this.effectOut = effectOut;
+				// The output buffer holds MaxOutputBytes of input against 64KB reads; Create
+				// rounds its size up to a multiple of 64KB.
+				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, 0x10000);
+				this.outputBuffer = buffer;
+				this.inputBuffer = inputBuffer;
+				try0 = true;
+			}
+			finally
+			{
+				// The base cleanup frees whatever was committed before the failure, because
+				// DisposeImpl checks each field for zero or null.
+				if (!try0) base.Dispose(true);
+			}
+		}
+
+		/// <summary>
+		/// エフェクタ間の連携を行うセカンダリエフェクタであることを表します。
+		/// </summary>
+		/// <param name="effectorThis">エフェクタのインスタンス</param>
+		/// <param name="effectorNext">次段エフェクタのインスタンス。</param>
+		/// <param name="inputBuffer">入力バッファのインスタンス。</param>
+		public EffectorInfo(IEffector effectorThis, IEffector effectorNext, SampleBuffer inputBuffer)
+		{
+			bool try0 = false;
+			try
+			{
+				ExceptionManager.ValidateNull(effectorThis, "effectorThis");
+				ExceptionManager.ValidateNull(effectorNext, "effectorNext");
+				ExceptionManager.ValidateNull(inputBuffer, "inputBuffer");
+
+				this.myReadableBytes = 0;
+				this.myTicks = TimeSpan.Zero;
+				this.mySrc = IntPtr.Zero;
+				this.effector = effectorThis;
+				IntPtr effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
+				this.effectOut = effectOut;
+				int maxInputBytes = effectorNext.MaxInputBytes;
+				// The output buffer is sized by the next stage's MaxInputBytes, since that stage
+				// reads from it.
+				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, maxInputBytes);
+				this.outputBuffer = buffer;
+				this.inputBuffer = inputBuffer;
+				try0 = true;
+			}
+			finally
+			{
+				if (!try0) base.Dispose(true);
+			}
+		}
+
+		/// <summary>
+		/// エフェクタを取得します。
+		/// </summary>
+		public IEffector Effector { get { ThrowIfDisposed(); return effector; } }
+
+		/// <summary>
+		/// 出力先のアドレスが返ります。
+		/// </summary>
+		public IntPtr EffectOut { get { ThrowIfDisposed(); return effectOut; } }
+
+		/// <summary>
+		/// 入力バッファを取得します。
+		/// </summary>
+		public SampleBuffer InputBuffer { get { ThrowIfDisposed(); return inputBuffer; } }
+
+		/// <summary>
+		/// 出力バッファを取得します。
+		/// </summary>
+		public SampleBuffer OutputBuffer { get { ThrowIfDisposed(); return outputBuffer; } }
+
+		/// <summary>
+		/// 入力バッファにエフェクタが機能するだけの残りサンプルがあるかどうかを返します。
+		/// </summary>
+		/// <returns>入力バッファにエフェクタが機能するだけの残りサンプルがあれば真、それ以外の場合は偽。</returns>
+		[return: MarshalAs(UnmanagedType.U1)]
+		public bool HasMoreSamples()
+		{
+			// Locks on the effector object itself, so other code that locks the same effector is
+			// serialised with this check.
+			using (new AutoLock(this.effector))
+			{
+				// More work exists if the input buffer holds at least one effector input block, or
+				// if bytes are still left from an earlier read.
+				if (this.inputBuffer.GetReadableBytes() < this.effector.InputBytes
+				 && this.myReadableBytes <= 0) return false;
+				
+				return true;
+			}
+		}
+
+		protected sealed override unsafe void DisposeImpl([MarshalAs(UnmanagedType.U1)] bool disposing)
+		{
+			if (disposing)
+			{
+				// inputBuffer is not disposed here because it is passed in and owned by the
+				// caller; only the output buffer created here is disposed.
+				SampleBuffer buffer = this.outputBuffer;
+				if (buffer != null)
+				{
+					((IDisposable)buffer).Dispose();
+					this.outputBuffer = null;
+				}
+			}
+
+			// The virtual memory is released on both paths, including from the finalizer, because
+			// it is unmanaged.
+			IntPtr ptr;
+			if (this.mySrc != IntPtr.Zero)
+			{
+				ptr = this.mySrc;
+				int result = APIWrapper.VirtualFree(ptr, 0, MemoryManager.MEM_RELEASE);
+				// A failure reported here throws out of Dispose and leaves mySrc set, so the
+				// release is attempted again on the next disposal.
+				if (result == 0) ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
+				this.mySrc = IntPtr.Zero;
+			}
+
+			if (this.effectOut != IntPtr.Zero)
+			{
+				ptr = this.effectOut;
+				int result = APIWrapper.VirtualFree(ptr, 0, MemoryManager.MEM_RELEASE);
+				if (result == 0) ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
+				this.effectOut = IntPtr.Zero;
+			}
+		}
+	}	// internal sealed class EffectorInfo : DisposableObject
+}	// namespace Galdatro
