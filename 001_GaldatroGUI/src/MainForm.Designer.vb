@@ -1,4 +1,4 @@
-Partial Class MainForm
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> Partial Class MainForm
     Inherits System.Windows.Forms.Form
 
     'フォームがコンポーネントの一覧をクリーンアップするために dispose をオーバーライドします。
@@ -26,7 +26,7 @@ Partial Class MainForm
         Me.playingTime = New System.Windows.Forms.Label
         Me.fileList = New System.Windows.Forms.ComboBox
         Me.manualButton = New System.Windows.Forms.Button
-        Me.seekBar = New Galdatro.GUI.MySeekBar
+        Me.seekBar = New MySeekBar
         Me.TabControl1 = New System.Windows.Forms.TabControl
         Me.TabPage1 = New System.Windows.Forms.TabPage
         Me.volumeValue = New System.Windows.Forms.Label
@@ -492,7 +492,7 @@ Partial Class MainForm
     Friend WithEvents playingTime As System.Windows.Forms.Label
     Friend WithEvents fileList As System.Windows.Forms.ComboBox
     Friend WithEvents manualButton As System.Windows.Forms.Button
-    Friend WithEvents seekBar As Galdatro.GUI.MySeekBar
+    Friend WithEvents seekBar As MySeekBar
     Friend WithEvents TabControl1 As System.Windows.Forms.TabControl
     Friend WithEvents TabPage1 As System.Windows.Forms.TabPage
     Friend WithEvents TabPage2 As System.Windows.Forms.TabPage

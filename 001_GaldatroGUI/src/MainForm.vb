@@ -604,7 +604,7 @@ Public Class MainForm
             ' 選択された項目を変換してcurrentに設定する。
             If String.Compare(Path.GetExtension(fileSelector.FileName), ".M3U", True) = 0 Then
                 Dim result As MusicInfo() = MusicInfo.ParseM3U(fileSelector.FileName)
-                If result IsNot Nothing Then
+                If result IsNot Nothing AndAlso result.Length > 0 Then
                     myMusics = result
                 Else
                     Alert("M3U ファイルが壊れているか、誤りがあります。")
@@ -612,7 +612,7 @@ Public Class MainForm
                 End If
             ElseIf String.Compare(Path.GetExtension(fileSelector.FileName), ".ASX", True) = 0 Then
                 Dim result As MusicInfo() = MusicInfo.ParseASX(fileSelector.FileName, False)
-                If result IsNot Nothing Then
+                If result IsNot Nothing AndAlso result.Length > 0 Then
                     myMusics = result
                 Else
                     Alert("ASX ファイルが壊れているか、誤りがあります。")
@@ -788,7 +788,7 @@ Public Class MainForm
         If myEffector IsNot Nothing Then
             SyncLock myEffector
                 If karaokeMode.Checked Then
-                    myEffector.Monauralizing = MonauralizingMethod.Opposite
+                    myEffector.Monauralizing = MonauralizingMethod.Subtract
                 Else
                     myEffector.Monauralizing = MonauralizingMethod.None
                 End If

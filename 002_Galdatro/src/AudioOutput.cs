@@ -92,6 +92,193 @@ namespace Galdatro {
             Thread.VolatileWrite(ref tempo, value);
         }
 
+        /// <summary>
+        /// 指定したウィンドウに関連付けた DirectSound デバイスで、新しいインスタンスを作成します。
+        /// </summary>
+        /// <param name="window">協調レベルを設定するウィンドウのハンドル。</param>
+        public AudioOutput(IntPtr window) {
+            bool succeeded = false;
+            try {
+                tempo = 1;
+                IDirectSound8* ds;
+                ExceptionManager.ThrowExceptionForMethod("::DirectSoundCreate8", dsound.DirectSoundCreate8(null, &ds, null));
+                directSound = ds;
+                ExceptionManager.ThrowExceptionForMethod("IDirectSound8::SetCooperativeLevel",
+                    directSound->SetCooperativeLevel((HWND__*)window, dsound.DSSCL_PRIORITY));
+
+                DSBUFFERDESC desc = new DSBUFFERDESC();
+                desc.dwSize = (uint)sizeof(DSBUFFERDESC);
+                desc.dwFlags = dsound.DSBCAPS_PRIMARYBUFFER;
+                IDirectSoundBuffer* primary;
+                ExceptionManager.ThrowExceptionForMethod("IDirectSound8::CreateSoundBuffer", directSound->CreateSoundBuffer(&desc, &primary, null));
+                primaryBuffer = primary;
+
+                onWriteNext = new AutoResetEvent[bufferCount];
+                for (int i = 0; i < bufferCount; i++)
+                    onWriteNext[i] = new AutoResetEvent(false);
+                succeeded = true;
+            } finally {
+                if (!succeeded) Dispose();
+            }
+        }
+
+        /// <summary>
+        /// フォーマットを設定し、そのフォーマットの音声バッファ (bufferCount 個の bufferBytes) を作り直します。
+        /// </summary>
+        public override void SetFormat(PCMFormat format) {
+            base.SetFormat(format);
+            DisposeInner(false);
+
+            tWAVEFORMATEX wfx;
+            format.ToWAVEFORMATEX(&wfx);
+            ExceptionManager.ThrowExceptionForMethod("IDirectSoundBuffer::SetFormat", primaryBuffer->SetFormat(&wfx));
+
+            DSBUFFERDESC desc = new DSBUFFERDESC();
+            desc.dwSize = (uint)sizeof(DSBUFFERDESC);
+            desc.dwFlags = dsound.DSBCAPS_CTRLPOSITIONNOTIFY | dsound.DSBCAPS_GETCURRENTPOSITION2 | dsound.DSBCAPS_GLOBALFOCUS;
+            desc.dwBufferBytes = bufferBytes * bufferCount;
+            desc.lpwfxFormat = &wfx;
+            IDirectSoundBuffer* buffer;
+            ExceptionManager.ThrowExceptionForMethod("IDirectSound8::CreateSoundBuffer", directSound->CreateSoundBuffer(&desc, &buffer, null));
+            try {
+                Guid iid = dsound.IID_IDirectSoundBuffer8;
+                IDirectSoundBuffer8* buffer8;
+                ComUtil.QueryInterface((IUnknown*)buffer, (_GUID*)&iid, (void**)&buffer8, "IDirectSoundBuffer", "IDirectSoundBuffer8");
+                soundBuffer = buffer8;
+                iid = dsound.IID_IDirectSoundNotify;
+                IDirectSoundNotify* notify;
+                ComUtil.QueryInterface((IUnknown*)buffer, (_GUID*)&iid, (void**)&notify, "IDirectSoundBuffer", "IDirectSoundNotify");
+                notifier = notify;
+            } finally {
+                ComUtil.Release((IUnknown*)buffer);
+            }
+
+            // バッファの先頭ごとに通知を受けます。
+            DSBPOSITIONNOTIFY* positions = stackalloc DSBPOSITIONNOTIFY[bufferCount];
+            for (int i = 0; i < bufferCount; i++) {
+                positions[i].dwOffset = (uint)(i * bufferBytes);
+                positions[i].hEventNotify = onWriteNext[i].SafeWaitHandle.DangerousGetHandle();
+            }
+            ExceptionManager.ThrowExceptionForMethod("IDirectSoundNotify::SetNotificationPositions",
+                notifier->SetNotificationPositions(bufferCount, positions));
+        }
+
+        /// <summary>
+        /// 書き込みスレッドの本体です。CountDown の無音のあと、書き込みバッファの内容を通知ごとに
+        /// 音声バッファへ送り、聞こえている位置を PositionChanged と Tick で知らせます。
+        /// Stop されるか、EndOfStream のあと受け取ったものをすべて再生し終えると終わります。
+        /// </summary>
+        protected override void WriteImpl() {
+            raise_WritingStart(this, EventArgs.Empty);
+
+            PCMFormat format = GetFormat();
+            SampleBuffer buffer = GetBuffer();
+            WaitHandle[] handles = new WaitHandle[bufferCount + 1];
+            onWriteNext.CopyTo(handles, 0);
+            handles[bufferCount] = GetBreaker();
+
+            double realRate = 10000000.0 / format.AvgBytesPerSec;   // 1 バイトの実時間
+            int block = format.BlockAlign;
+            byte silence = (byte)(format.BitsPerSample == 8 ? 0x80 : 0);
+            long countDown = CountDown.Ticks * format.AvgBytesPerSec / 10000000L / block * block;
+            double position = -countDown * realRate;    // 次に書くバイトのソース上の位置
+            double[] startOf = new double[bufferCount]; // 各バッファの先頭の位置
+            double[] rateOf = new double[bufferCount];  // 各バッファの 1 バイトが表すソースの時間
+            long endSegment = long.MaxValue;
+            long current = 0;
+            long next = 0;
+
+            // 一つのバッファを埋めます。データがなければ無音です。
+            Action<long> fill = segment => {
+                bool endOfStream = HasEndOfStreamCalled();
+                int index = (int)(segment % bufferCount);
+                byte* p1, p2;
+                uint n1, n2;
+                ExceptionManager.ThrowExceptionForMethod("IDirectSoundBuffer8::Lock",
+                    soundBuffer->Lock((uint)(index * bufferBytes), bufferBytes, (void**)&p1, &n1, (void**)&p2, &n2, 0));
+                int filled = 0;
+                bool hasData = false;
+                startOf[index] = position;
+                rateOf[index] = 0;
+                if (countDown > 0) {
+                    filled = (int)Math.Min(countDown, bufferBytes);
+                    countDown -= filled;
+                    position += filled * realRate;
+                    rateOf[index] = realRate;
+                }
+                while (countDown == 0 && filled < bufferBytes && buffer.TryAcquireReaderLock(block)) {
+                    try {
+                        byte* src;
+                        long ticks;
+                        int n = (int)APIWrapper.CSampleBuffer_read(buffer.GetNativeObject(), &src, &ticks);
+                        n = Math.Min(n, bufferBytes - filled) / block * block;
+                        if (n == 0) break;
+                        double delta = Thread.VolatileRead(ref tempo) * realRate;
+                        if (ticks >= 0) position = ticks;
+                        if (!hasData) {
+                            if (filled == 0) startOf[index] = position;
+                            rateOf[index] = delta;
+                            hasData = true;
+                        }
+                        Buffer.MemoryCopy(src, p1 + filled, n, n);
+                        buffer.Free(n);
+                        filled += n;
+                        position += n * delta;
+                    } finally {
+                        buffer.ReleaseReaderLock();
+                    }
+                }
+                for (int i = filled; i < bufferBytes; i++)
+                    p1[i] = silence;
+                soundBuffer->Unlock(p1, n1, p2, n2);
+
+                // 終端まで受け取っていれば、最後のデータを再生し終えた次のバッファで止めます。
+                if (endOfStream && countDown == 0 && endSegment == long.MaxValue && buffer.GetReadableBytes() < block)
+                    endSegment = hasData ? segment + 1 : segment;
+            };
+
+            // 全体を無音にしてから、先頭の bufferPreload 個を埋めます。
+            byte* all, none;
+            uint allBytes, noBytes;
+            ExceptionManager.ThrowExceptionForMethod("IDirectSoundBuffer8::Lock",
+                soundBuffer->Lock(0, bufferBytes * bufferCount, (void**)&all, &allBytes, (void**)&none, &noBytes, 0));
+            for (int i = 0; i < allBytes; i++)
+                all[i] = silence;
+            soundBuffer->Unlock(all, allBytes, none, noBytes);
+            for (next = 0; next < bufferPreload; next++)
+                fill(next);
+
+            ExceptionManager.ThrowExceptionForMethod("IDirectSoundBuffer8::SetCurrentPosition", soundBuffer->SetCurrentPosition(0));
+            ExceptionManager.ThrowExceptionForMethod("IDirectSoundBuffer8::Play", soundBuffer->Play(0, 0, dsound.DSBPLAY_LOOPING));
+            try {
+                while (WaitHandle.WaitAny(handles, 20, false) != bufferCount) {
+                    uint play, write;
+                    soundBuffer->GetCurrentPosition(&play, &write);
+                    int index = (int)(play / bufferBytes);
+                    current += (index - (int)(current % bufferCount) + bufferCount) % bufferCount;
+                    if (current >= endSegment)
+                        break;
+
+                    if (next <= current)
+                        next = current + 1;
+                    while (next <= current + bufferPreload)
+                        fill(next++);
+
+                    double rate = rateOf[index];
+                    TickEventArgs args = new TickEventArgs(
+                        new TimeSpan((long)(startOf[index] + (play - index * bufferBytes) * rate)),
+                        new TimeSpan((long)Math.Round(rate)));
+                    EventHandler<TickEventArgs> handler = positionChanged;
+                    if (handler != null) handler(this, args);
+                    handler = tick;
+                    if (handler != null) handler(this, args);
+                }
+            } finally {
+                soundBuffer->Stop();
+                raise_WritingStop(this, EventArgs.Empty);
+            }
+        }
+
         IDirectSound8* directSound;
         IDirectSoundBuffer* primaryBuffer;
         IDirectSoundBuffer8* soundBuffer;
@@ -214,7 +401,7 @@ namespace Galdatro {
         SSE3 = 0x0001
     }
 
-    internal unsafe static class APIWrapper {
+    internal unsafe static partial class APIWrapper {
         /// <summary>
         /// SetLastError is set so that Marshal.GetLastWin32Error can report why the call failed.
         /// </summary>
@@ -244,7 +431,7 @@ namespace Galdatro {
         Subtract = 2,
     }
 
-    public interface IEffector {
+    public interface IEffector : ISingleFormat {
         int MaxInputBytes { get; }
         int MaxOutputBytes { get; }
         int InputBytes { get; }

@@ -319,6 +319,25 @@ namespace Galdatro
             }
         }
 
+        /// <summary>指定されたライタをアタッチします。読み取り中であれば、すぐに開始します。</summary>
+        public void AttachWriter(IWriter writer)
+        {
+            ThrowIfDisposed();
+            ExceptionManager.ValidateNull(writer, "writer");
+
+            // マルチフォーマットのライタは、リーダのフォーマットに合わせる。
+            if (writer is IMultiFormat)
+                ((IMultiFormat)writer).SetFormat(this.format);
+
+            using (AutoLock al = new AutoLock(this.writerList))
+            {
+                WriterInfo info = new WriterInfo(writer);
+                this.writerList.Add(info);
+                if (this.writingNow)
+                    writer.Start(this, info.EndOfWriting);
+            }
+        }
+
         /// <summary>指定されたライタとアタッチしている場合、デタッチします。</summary>
         public void DetachWriter(IWriter writer)
         {

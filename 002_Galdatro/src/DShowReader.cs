@@ -51,7 +51,7 @@ namespace Galdatro
         {
             IntPtr p = new IntPtr(graph);
             // Running the filter graph starts delivery of decoded samples into the pipeline.
-            SwitchFilterState(p, _FilterState.Started);
+            SwitchFilterState(p, _FilterState.State_Running);
         }
 
         /// <summary>
@@ -62,7 +62,7 @@ namespace Galdatro
             IntPtr p = new IntPtr(graph);
             // The graph is stopped and the position is returned to the start, so a later Start
             // plays again from the beginning.
-            SwitchFilterState(p, _FilterState.Stopped);
+            SwitchFilterState(p, _FilterState.State_Stopped);
             _Executer_SetCurrentPosition(soundRenderer, 0);    // 再生位置を先頭に戻す
         }
         #endregion

@@ -45,6 +45,11 @@ namespace Galdatro
 		private IntPtr mySrc;
 
 		/// <summary>
+		/// 作業領域にあって、まだすべてのライタに渡していないチャンクのバイト数を保持します。
+		/// </summary>
+		private int chunkBytes;
+
+		/// <summary>
 		/// 入出力を行うメインのエフェクタであることを表します。
 		/// </summary>
 		/// <param name="effectorThis">エフェクタのインスタンス。</param>
@@ -156,6 +161,103 @@ namespace Galdatro
 				 && this.myReadableBytes <= 0) return false;
 				
 				return true;
+			}
+		}
+
+		/// <summary>
+		/// 入力バッファに InputBytes 以上あれば、エフェクタで処理して出力バッファにタイムスタンプ付きで書き込みます。
+		/// </summary>
+		/// <returns>処理を行った場合は真、それ以外の場合は偽。</returns>
+		[return: MarshalAs(UnmanagedType.U1)]
+		public unsafe bool Process()
+		{
+			ThrowIfDisposed();
+			using (new AutoLock(this.effector))
+			{
+				int inputBytes = this.effector.InputBytes;
+				if (!this.outputBuffer.TryAcquireWriterLock()) return false;
+				try
+				{
+					if (!this.inputBuffer.TryAcquireReaderLock(inputBytes)) return false;
+					try
+					{
+						byte* src;
+						long ticks;
+						APIWrapper.CSampleBuffer_read(this.inputBuffer.GetNativeObject(), &src, &ticks);
+						this.effector.Process(new IntPtr(src), this.effectOut);
+						this.outputBuffer.Write(this.effectOut, this.effector.OutputBytes, new TimeSpan(ticks));
+						this.inputBuffer.Free(inputBytes);
+					}
+					finally
+					{
+						this.inputBuffer.ReleaseReaderLock();
+					}
+				}
+				finally
+				{
+					this.outputBuffer.ReleaseWriterLock();
+				}
+				// 最終段では、ライタに渡していない出力も残りとして数えます。
+				if (this.mySrc != IntPtr.Zero)
+					this.myReadableBytes = this.chunkBytes + this.outputBuffer.GetReadableBytes();
+				return true;
+			}
+		}
+
+		/// <summary>
+		/// 最終段のエフェクタの出力を、64KB の作業領域を通してチャンク単位でライタに渡します。
+		/// </summary>
+		/// <param name="writers">現在のチャンクを渡すライタ。</param>
+		/// <returns>現在のチャンクをまだ受け取っていないライタ。</returns>
+		public unsafe WriterInfo[] Process(WriterInfo[] writers)
+		{
+			ThrowIfDisposed();
+			ExceptionManager.ValidateNull(writers, "writers");
+
+			if (this.chunkBytes == 0)
+			{
+				// 新しいチャンクを出力バッファから作業領域に写します。
+				if (!this.outputBuffer.TryAcquireReaderLock(1)) return writers;
+				try
+				{
+					byte* src;
+					long ticks;
+					int bytes = (int)Math.Min(APIWrapper.CSampleBuffer_read(this.outputBuffer.GetNativeObject(), &src, &ticks), 0x10000);
+					Buffer.MemoryCopy(src, this.mySrc.ToPointer(), 0x10000, bytes);
+					this.outputBuffer.Free(bytes);
+					this.chunkBytes = bytes;
+					this.myTicks = new TimeSpan(ticks);
+				}
+				finally
+				{
+					this.outputBuffer.ReleaseReaderLock();
+				}
+			}
+
+			System.Collections.Generic.List<WriterInfo> rest = new System.Collections.Generic.List<WriterInfo>();
+			foreach (WriterInfo info in writers)
+			{
+				if (!info.Writer.Receive(this.mySrc, this.chunkBytes, this.myTicks))
+					rest.Add(info);
+			}
+			if (rest.Count == 0)
+				this.chunkBytes = 0;
+			this.myReadableBytes = this.chunkBytes + this.outputBuffer.GetReadableBytes();
+			return rest.ToArray();
+		}
+
+		/// <summary>
+		/// 段が保持しているサンプル (出力バッファ、作業中のチャンク、エフェクタの持ち越し) を破棄します。
+		/// </summary>
+		public void Clear()
+		{
+			ThrowIfDisposed();
+			using (new AutoLock(this.effector))
+			{
+				this.outputBuffer.Clear();
+				this.chunkBytes = 0;
+				this.myReadableBytes = 0;
+				this.effector.ClearBuffer();
 			}
 		}
 

@@ -1,4 +1,5 @@
 using System;
+using windows.media.streaming;
 
 namespace Galdatro
 {
