@@ -71,11 +71,9 @@ public unsafe struct IDirectSoundBuffer
 
     public int SetFormat(tWAVEFORMATEX* format)
     {
-        ComObject.Of<SoundBuffer>(handleOwner()).format = *format;
+        fixed (void* p = &this) ComObject.Of<SoundBuffer>(p).format = *format;
         return 0;
     }
-
-    void* handleOwner() { fixed (void* p = &this) return p; }
 }
 
 public unsafe struct IDirectSoundBuffer8
@@ -116,8 +114,9 @@ public unsafe struct IDirectSoundNotify
     {
         fixed (void* p = &this)
         {
-            var list = new List<DSBPOSITIONNOTIFY>();
-            for (int i = 0; i < count; i++) list.Add(positions[i]);
+            var list = new List<KeyValuePair<uint, EventWaitHandle>>();
+            for (int i = 0; i < count; i++)
+                list.Add(new KeyValuePair<uint, EventWaitHandle>(positions[i].dwOffset, SoundBuffer.Borrow(positions[i].hEventNotify)));
             ComObject.Of<SoundBuffer>(p).notifications = list;
         }
         return 0;
@@ -132,7 +131,7 @@ sealed unsafe class SoundBuffer : ComObject
 {
     internal tWAVEFORMATEX format;
     internal volatile int cursor;
-    internal List<DSBPOSITIONNOTIFY> notifications = new List<DSBPOSITIONNOTIFY>();
+    internal List<KeyValuePair<uint, EventWaitHandle>> notifications = new List<KeyValuePair<uint, EventWaitHandle>>();
     readonly byte* data;
     readonly int size;
     Thread player;
@@ -209,23 +208,25 @@ sealed unsafe class SoundBuffer : ComObject
             if (first < bytes) WriteWav(data, bytes - first);
             WriteWavHeader();
         }
-        foreach (DSBPOSITIONNOTIFY n in notifications)
+        foreach (KeyValuePair<uint, EventWaitHandle> n in notifications)
         {
-            long distance = ((long)n.dwOffset - from + size) % size;
-            if (distance < bytes) SetEvent(n.hEventNotify);
+            long distance = ((long)n.Key - from + size) % size;
+            if (distance < bytes)
+            {
+                // As SetEvent on Windows, a handle the application already closed is passed over.
+                try { n.Value.Set(); }
+                catch (Exception) { }
+            }
         }
         cursor = (from + bytes) % size;
     }
 
-    static void SetEvent(IntPtr handle)
+    /// <summary>An event object over a notification handle the application owns (not closed here).</summary>
+    internal static EventWaitHandle Borrow(IntPtr handle)
     {
-        using (var ev = new EventWaitHandle(false, EventResetMode.AutoReset))
-        {
-            SafeWaitHandle own = ev.SafeWaitHandle;
-            ev.SafeWaitHandle = new SafeWaitHandle(handle, false);
-            ev.Set();
-            ev.SafeWaitHandle = own;
-        }
+        var ev = new EventWaitHandle(false, EventResetMode.AutoReset);
+        ev.SafeWaitHandle = new SafeWaitHandle(handle, false);
+        return ev;
     }
 
     void WriteWav(byte* p, int n)

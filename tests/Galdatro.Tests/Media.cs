@@ -1,0 +1,110 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using Galdatro;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Galdatro.Tests
+{
+    /// <summary>Makes test sounds and files, and measures what the sound stand-in wrote.</summary>
+    static class Media
+    {
+        public static string Temp(string extension)
+        {
+            return Path.Combine(Path.GetTempPath(), "galdatro-" + Guid.NewGuid().ToString("N") + extension);
+        }
+
+        /// <summary>Interleaved 16-bit samples of a sine tone, the same on every channel.</summary>
+        public static short[] Tone(int rate, int channels, double frequency, double seconds, double amplitude)
+        {
+            int frames = (int)(rate * seconds);
+            var samples = new short[frames * channels];
+            for (int i = 0; i < frames; i++)
+                for (int c = 0; c < channels; c++)
+                    samples[i * channels + c] = (short)Math.Round(amplitude * 32767 * Math.Sin(2 * Math.PI * frequency * i / rate));
+            return samples;
+        }
+
+        public static void WriteWav(string path, short[] samples, int rate, int channels, int bits)
+        {
+            byte[] data = bits == 16
+                ? samples.SelectMany(BitConverter.GetBytes).ToArray()
+                : samples.Select(s => (byte)((s >> 8) + 128)).ToArray();
+            using (var w = new BinaryWriter(File.Create(path)))
+            {
+                w.Write("RIFF".ToCharArray()); w.Write(36 + data.Length); w.Write("WAVEfmt ".ToCharArray());
+                w.Write(16); w.Write((short)1); w.Write((short)channels); w.Write(rate);
+                w.Write(rate * channels * bits / 8); w.Write((short)(channels * bits / 8)); w.Write((short)bits);
+                w.Write("data".ToCharArray()); w.Write(data.Length); w.Write(data);
+            }
+        }
+
+        /// <summary>The 16-bit samples, rate and channels of a WAV file the sound stand-in wrote.</summary>
+        public static short[] ReadWav(string path, out int rate, out int channels)
+        {
+            byte[] b = File.ReadAllBytes(path);
+            channels = BitConverter.ToInt16(b, 22);
+            rate = BitConverter.ToInt32(b, 24);
+            var samples = new short[(b.Length - 44) / 2];
+            Buffer.BlockCopy(b, 44, samples, 0, samples.Length * 2);
+            return samples;
+        }
+
+        /// <summary>Encodes a tone with lame (the test machine's MP3 encoder).</summary>
+        public static string Mp3(int rate, int channels, double frequency, double seconds, string title, string author)
+        {
+            string wav = Temp(".wav"), mp3 = Temp(".mp3");
+            WriteWav(wav, Tone(rate, channels, frequency, seconds, 0.5), rate, channels, 16);
+            string tags = title == null ? "" : string.Format("--add-id3v2 --tt \"{0}\" --ta \"{1}\" ", title, author);
+            var lame = Process.Start(new ProcessStartInfo("lame", string.Format("--quiet -b 128 -m {0} {1}\"{2}\" \"{3}\"", channels == 1 ? "m" : "j", tags, wav, mp3)) { UseShellExecute = false });
+            lame.WaitForExit();
+            File.Delete(wav);
+            Assert.Equal(0, lame.ExitCode);
+            return mp3;
+        }
+
+        /// <summary>One channel of the frames whose level is above silence, from the first to the last.</summary>
+        public static double[] Sounding(short[] samples, int channels, int channel)
+        {
+            int first = Array.FindIndex(samples, s => Math.Abs((int)s) > 300) / channels;
+            int last = Array.FindLastIndex(samples, s => Math.Abs((int)s) > 300) / channels;
+            return Enumerable.Range(first, Math.Max(0, last - first + 1)).Select(i => (double)samples[i * channels + channel]).ToArray();
+        }
+
+        /// <summary>The frequency from rising zero crossings.</summary>
+        public static double Frequency(double[] x, int rate)
+        {
+            int crossings = 0;
+            for (int i = 1; i < x.Length; i++)
+                if (x[i - 1] < 0 && x[i] >= 0) crossings++;
+            return crossings * (double)rate / x.Length;
+        }
+
+        public static double Rms(double[] x)
+        {
+            return Math.Sqrt(x.Sum(v => v * v) / Math.Max(1, x.Length));
+        }
+
+        /// <summary>Starts the reader and waits until its reading session ends by itself.</summary>
+        public static void PlayToEnd(BaseReader reader, int timeoutSeconds)
+        {
+            // Not disposed: after a failure the session may still set it.
+            var end = new ManualResetEvent(false);
+            reader.Start(end);
+            Assert.True(end.WaitOne(timeoutSeconds * 1000), "the reading session did not end by itself");
+            Assert.False(reader.HasErrors(), string.Join("; ", reader.GetErrors().Select(e => e.ToString())));
+        }
+
+        /// <summary>A StandardEffector and an AudioOutput writing to a new WAV file.</summary>
+        public static AudioOutput Output(out string wav)
+        {
+            wav = Temp(".wav");
+            Environment.SetEnvironmentVariable("GALDATRO_SOUND_OUT", wav);
+            return new AudioOutput(IntPtr.Zero);
+        }
+    }
+}
