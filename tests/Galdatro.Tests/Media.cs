@@ -54,13 +54,13 @@ namespace Galdatro.Tests
             return samples;
         }
 
-        /// <summary>Encodes a tone with lame (the test machine's MP3 encoder).</summary>
-        public static string Mp3(int rate, int channels, double frequency, double seconds, string title, string author)
+        /// <summary>Encodes 16-bit samples with lame (the test machine's MP3 encoder), with ID3v2 tags when a title is given.</summary>
+        public static string Mp3(short[] samples, int rate, int channels, string title, string author)
         {
             string wav = Temp(".wav"), mp3 = Temp(".mp3");
-            WriteWav(wav, Tone(rate, channels, frequency, seconds, 0.5), rate, channels, 16);
+            WriteWav(wav, samples, rate, channels, 16);
             string tags = title == null ? "" : string.Format("--add-id3v2 --tt \"{0}\" --ta \"{1}\" ", title, author);
-            var lame = Process.Start(new ProcessStartInfo("lame", string.Format("--quiet -b 128 -m {0} {1}\"{2}\" \"{3}\"", channels == 1 ? "m" : "j", tags, wav, mp3)) { UseShellExecute = false });
+            var lame = Process.Start(new ProcessStartInfo("lame", string.Format("--quiet -b 128 --resample {4} -m {0} {1}\"{2}\" \"{3}\"", channels == 1 ? "m" : "j", tags, wav, mp3, rate / 1000.0)) { UseShellExecute = false });
             lame.WaitForExit();
             File.Delete(wav);
             Assert.Equal(0, lame.ExitCode);
