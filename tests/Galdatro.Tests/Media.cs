@@ -43,6 +43,41 @@ namespace Galdatro.Tests
             }
         }
 
+        static byte[] Chunk(string id, byte[] body)
+        {
+            var m = new MemoryStream();
+            var w = new BinaryWriter(m);
+            w.Write(id.ToCharArray()); w.Write(body.Length); w.Write(body);
+            if (body.Length % 2 == 1) w.Write((byte)0);
+            return m.ToArray();
+        }
+
+        static byte[] List(string type, params byte[][] items)
+        {
+            return Chunk("LIST", type.Select(c => (byte)c).Concat(items.SelectMany(i => i)).ToArray());
+        }
+
+        static byte[] Ints(params int[] values) { return values.SelectMany(BitConverter.GetBytes).ToArray(); }
+
+        /// <summary>An AVI file: 16-bit stereo PCM sound and an uncompressed 8x8 24-bit video at fps frames a second.</summary>
+        public static void WriteAvi(string path, short[] stereo, int rate, int fps)
+        {
+            int frames = stereo.Length / 2 * fps / rate, perFrame = rate / fps * 4;
+            byte[] audio = stereo.SelectMany(BitConverter.GetBytes).ToArray();
+            byte[] picture = new byte[8 * 8 * 3];
+            var movi = Enumerable.Range(0, frames).SelectMany(i => Chunk("00db", picture).Concat(Chunk("01wb", audio.Skip(i * perFrame).Take(perFrame).ToArray()))).ToArray();
+            byte[] avih = Ints(1000000 / fps, 0, 0, 0, frames, 0, 2, 0, 8, 8, 0, 0, 0, 0);
+            byte[] vids = "vidsDIB ".Select(c => (byte)c).Concat(Ints(0, 0, 0, 1, fps, 0, frames, 0, 0, 0, 0, 0)).ToArray();
+            byte[] bitmap = Ints(40, 8, 8).Concat(BitConverter.GetBytes((short)1)).Concat(BitConverter.GetBytes((short)24)).Concat(Ints(0, picture.Length, 0, 0, 0, 0)).ToArray();
+            byte[] auds = "auds".Select(c => (byte)c).Concat(Ints(0, 0, 0, 0, 4, rate * 4, 0, stereo.Length / 2, 0, 0, 4, 0, 0)).ToArray();
+            byte[] wave = BitConverter.GetBytes((short)1).Concat(BitConverter.GetBytes((short)2)).Concat(Ints(rate, rate * 4))
+                .Concat(BitConverter.GetBytes((short)4)).Concat(BitConverter.GetBytes((short)16)).ToArray();
+            byte[] body = "AVI ".Select(c => (byte)c).Concat(List("hdrl", Chunk("avih", avih),
+                List("strl", Chunk("strh", vids), Chunk("strf", bitmap)), List("strl", Chunk("strh", auds), Chunk("strf", wave))))
+                .Concat(List("movi", movi)).ToArray();
+            File.WriteAllBytes(path, Chunk("RIFF", body));
+        }
+
         /// <summary>The 16-bit samples, rate and channels of a WAV file the sound stand-in wrote.</summary>
         public static short[] ReadWav(string path, out int rate, out int channels)
         {
