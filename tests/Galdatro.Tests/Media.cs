@@ -102,6 +102,42 @@ namespace Galdatro.Tests
             return mp3;
         }
 
+        /// <summary>A port on 127.0.0.1 that nothing listens on now.</summary>
+        public static int FreePort()
+        {
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((System.Net.IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
+
+        /// <summary>Serves the file's bytes on 127.0.0.1 for any path until disposed; gives the base URL.</summary>
+        public static System.Net.HttpListener Serve(byte[] body, string contentType, out string url)
+        {
+            int port = FreePort();
+            url = "http://127.0.0.1:" + port + "/";
+            var http = new System.Net.HttpListener();
+            http.Prefixes.Add(url);
+            http.Start();
+            new Thread(() =>
+            {
+                try
+                {
+                    while (http.IsListening)
+                    {
+                        var context = http.GetContext();
+                        context.Response.ContentType = contentType;
+                        context.Response.ContentLength64 = body.Length;
+                        try { context.Response.OutputStream.Write(body, 0, body.Length); context.Response.Close(); }
+                        catch (Exception) { }
+                    }
+                }
+                catch (Exception) { }
+            }) { IsBackground = true }.Start();
+            return http;
+        }
+
         /// <summary>One channel of the frames whose level is above silence, from the first to the last.</summary>
         public static double[] Sounding(short[] samples, int channels, int channel)
         {
