@@ -299,17 +299,18 @@ namespace windows.media.streaming
                 s.Next = s.Type.Kind == MediaKind.Audio
                     ? position * s.Type.Audio.nAvgBytesPerSec / 10000000L / s.Type.Audio.nBlockAlign * s.Type.Audio.nBlockAlign
                     : (position + s.FrameTicks - 1) / s.FrameTicks;
-            if (state != _FilterState.State_Stopped) StartStreams();
+            // A running graph re-cues its renderers after a seek: delivery resumes a little later.
+            if (state != _FilterState.State_Stopped) StartStreams(100);
         }
 
-        void StartStreams()
+        void StartStreams(int cueMilliseconds = 0)
         {
             stopping = false;
             foreach (StreamInfo s in streams)
             {
                 StreamInfo stream = s;
                 stream.Renderer.IsFlushing = false;
-                var thread = new Thread(() => Deliver(stream)) { IsBackground = true, Name = "graphStandIn" };
+                var thread = new Thread(() => { Thread.Sleep(cueMilliseconds); Deliver(stream); }) { IsBackground = true, Name = "graphStandIn" };
                 threads.Add(thread);
                 thread.Start();
             }

@@ -268,10 +268,11 @@ namespace Galdatro
         // endOfWriting is signalled before it is cleared, under the lock, so Stop and Start always
         // see a consistent state.
         using (new AutoLock(this)) {
+          // Leftover samples are discarded so the next Start does not play stale data; this comes
+          // first, because the writer may be disposed as soon as endOfWriting is signalled.
+          writingBuffer.Clear();
           endOfWriting.Set();
           endOfWriting = null;
-          // Leftover samples are discarded so the next Start does not play stale data.
-          writingBuffer.Clear();
         }
       }
     }

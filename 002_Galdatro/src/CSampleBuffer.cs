@@ -82,12 +82,12 @@ namespace Galdatro
 		}
 
 		/// <summary>
-		/// 書き込みロックを取得します。未読のバイトがバッファの半分を超えている間は、
-		/// 空きが足りないので拒否します (最大入力の 2 倍以上のバッファなので上書きは起きません)。
+		/// 書き込みロックを取得します。未読のバイトが readableLimit 以上ある間は拒否し、先読みを数バッファに
+		/// とどめます (バッファは最大入力の 2 倍以上、readableLimit の 4 倍以上なので、上書きは起きません)。
 		/// </summary>
 		public static bool CSampleBuffer_tryAcquireWriterLock(CSampleBuffer* p)
 		{
-			if (Volatile.Read(ref p->readableBytes) > p->bufferBytes / 2) return false;
+			if (Volatile.Read(ref p->readableBytes) >= p->readableLimit) return false;
 			return Interlocked.CompareExchange(ref p->writerLocked, 1, 0) == 0;
 		}
 

@@ -17,17 +17,26 @@ namespace Galdatro.Tests
             public bool HasErrors() { return List.Count > 0; }
         }
 
-        /// <summary>Hands the tone to the output in chunks, each stamped (or -1 after the first when stampAll is false).</summary>
-        static void Receive(AudioOutput output, short[] tone, long firstTicks, bool stampAll)
+        /// <summary>
+        /// Hands the tone to the output in chunks from another thread, as a reader does, retrying while it
+        /// has no room; each chunk is stamped (or -1 after the first when stampAll is false). EndOfStream follows.
+        /// </summary>
+        static Thread Feed(AudioOutput output, short[] tone, long firstTicks, bool stampAll, bool endOfStream = true)
         {
-            const int chunk = 17640;
-            fixed (short* p = tone)
-                for (int offset = 0; offset < tone.Length * 2; offset += chunk)
-                {
-                    int bytes = Math.Min(chunk, tone.Length * 2 - offset);
-                    long ticks = offset == 0 || stampAll ? firstTicks + offset * 10000000L / 176400 : -1;
-                    Assert.True(output.Receive((IntPtr)((byte*)p + offset), bytes, new TimeSpan(ticks)));
-                }
+            var thread = new Thread(() =>
+            {
+                const int chunk = 17640;
+                fixed (short* p = tone)
+                    for (int offset = 0; offset < tone.Length * 2; offset += chunk)
+                    {
+                        int bytes = Math.Min(chunk, tone.Length * 2 - offset);
+                        long ticks = offset == 0 || stampAll ? firstTicks + offset * 10000000L / 176400 : -1;
+                        while (!output.Receive((IntPtr)((byte*)p + offset), bytes, new TimeSpan(ticks))) Thread.Sleep(5);
+                    }
+                if (endOfStream) output.EndOfStream();
+            });
+            thread.Start();
+            return thread;
         }
 
         [Fact]
@@ -44,10 +53,9 @@ namespace Galdatro.Tests
                 output.PositionChanged += (s, e) => { lock (positions) positions.Add(e.Position); };
                 output.SetFormat(new PCMFormat(44100, 16, 2));
                 output.CountDown = TimeSpan.FromSeconds(0.5);
-                Receive(output, Media.Tone(44100, 2, 441, 0.5, 0.5), TimeSpan.FromSeconds(10).Ticks, true);
                 var errors = new Errors();
                 output.Start(errors, end);
-                output.EndOfStream();
+                Feed(output, Media.Tone(44100, 2, 441, 0.5, 0.5), TimeSpan.FromSeconds(10).Ticks, true);
                 Assert.True(end.WaitOne(15000), "writing did not end");
                 Assert.Empty(errors.List);
                 Assert.Equal(1, started);
@@ -77,9 +85,8 @@ namespace Galdatro.Tests
                 output.PositionChanged += (s, e) => { lock (seen) seen.Add(Tuple.Create(clock.Elapsed.TotalSeconds, e.Position.TotalSeconds)); };
                 output.SetFormat(new PCMFormat(44100, 16, 2));
                 output.SetTempo(2);
-                Receive(output, Media.Tone(44100, 2, 441, 0.9, 0.5), 0, false);
                 output.Start(new Errors(), end);
-                output.EndOfStream();
+                Feed(output, Media.Tone(44100, 2, 441, 0.9, 0.5), 0, false);
                 Assert.True(end.WaitOne(15000), "writing did not end");
 
                 var moving = seen.Where(x => x.Item2 > 0).ToList();
@@ -96,24 +103,24 @@ namespace Galdatro.Tests
             using (AudioOutput output = Media.Output(out wav))
             {
                 output.SetFormat(new PCMFormat(44100, 16, 2));
-                Receive(output, Media.Tone(44100, 2, 441, 0.9, 0.5), 0, true);
+                Feed(output, Media.Tone(44100, 2, 441, 0.35, 0.5), 0, true, false).Join();
                 var clock = Stopwatch.StartNew();
                 output.Start(new Errors(), end);
-                Thread.Sleep(200);
+                Thread.Sleep(150);
                 output.Stop();
                 Assert.True(end.WaitOne(0));
-                Assert.InRange(clock.Elapsed.TotalSeconds, 0, 0.6);
+                Assert.InRange(clock.Elapsed.TotalSeconds, 0, 0.4);
 
                 end.Reset();
-                Receive(output, Media.Tone(44100, 2, 441, 0.5, 0.5), 0, true);
+                Feed(output, Media.Tone(44100, 2, 441, 0.2, 0.5), 0, true, false).Join();
                 output.Flush();
                 output.Start(new Errors(), end);
                 output.EndOfStream();
                 Assert.True(end.WaitOne(15000), "writing did not end");
                 int rate, channels;
                 short[] played = Media.ReadWav(wav, out rate, out channels);
-                // Only what played before the stop is in the file: well under the 0.9 s received.
-                Assert.InRange(Media.Sounding(played, 2, 0).Length, 1, 44100 * 0.6);
+                // Only what played before the stop is in the file: less than the 0.35 s received, and nothing flushed.
+                Assert.InRange(Media.Sounding(played, 2, 0).Length, 1, 44100 * 0.28);
             }
         }
     }

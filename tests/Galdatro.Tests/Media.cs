@@ -146,9 +146,10 @@ namespace Galdatro.Tests
             return Enumerable.Range(first, Math.Max(0, last - first + 1)).Select(i => (double)samples[i * channels + channel]).ToArray();
         }
 
-        /// <summary>The frequency from rising zero crossings.</summary>
+        /// <summary>The frequency from rising zero crossings in the middle half (past the start and end of a sound).</summary>
         public static double Frequency(double[] x, int rate)
         {
+            x = x.Skip(x.Length / 4).Take(x.Length / 2).ToArray();
             int crossings = 0;
             for (int i = 1; i < x.Length; i++)
                 if (x[i - 1] < 0 && x[i] >= 0) crossings++;

@@ -19,9 +19,7 @@ namespace Galdatro.Tests
         {
             var block = new byte[bytes];
             for (int i = 0; i < bytes; i++) block[i] = (byte)(first + i);
-            Assert.True(buffer.TryAcquireWriterLock());
             fixed (byte* p = block) buffer.Write((IntPtr)p, bytes, new TimeSpan(ticks));
-            buffer.ReleaseWriterLock();
         }
 
         [Fact]
@@ -31,21 +29,26 @@ namespace Galdatro.Tests
             using (var buffer = new SampleBuffer(4096, 1024, 1000))
             {
                 long written = 0, read = 0;
-                for (int round = 0; round < 12; round++)
+                for (int round = 0; round < 16; round++)
                 {
-                    Write(buffer, (byte)written, 600, written * 7);
-                    written += 600;
+                    // The writer is let in until a readable limit is queued.
+                    while (buffer.TryAcquireWriterLock())
+                    {
+                        Write(buffer, (byte)written, 600, written * 7);
+                        written += 600;
+                        buffer.ReleaseWriterLock();
+                    }
                     byte[] data;
                     long ticks = Read(buffer, out data);
-                    Assert.Equal(Math.Min(written - read, 1024), data.Length);
+                    Assert.Equal(1024, data.Length);
                     for (int i = 0; i < data.Length; i++) Assert.Equal((byte)(read + i), data[i]);
                     // The block written at 600k starts at 600k * 7 ticks; inside it the time moves on.
                     long blockStart = read / 600 * 600;
                     Assert.Equal(blockStart * 7 + (read - blockStart) * 10000, ticks);
-                    int free = Math.Min(data.Length, 500);
-                    buffer.Free(free);
-                    read += free;
+                    buffer.Free(700);
+                    read += 700;
                 }
+                Assert.True(written > 4096 * 2);
             }
         }
 
@@ -54,6 +57,7 @@ namespace Galdatro.Tests
         {
             using (var buffer = SampleBuffer.Create(1024, 1024))
             {
+                Assert.True(buffer.TryAcquireWriterLock());
                 Write(buffer, 0, 100, 5000);
                 byte[] data;
                 Assert.Equal(5000, Read(buffer, out data));
@@ -70,11 +74,11 @@ namespace Galdatro.Tests
                 int written = 0;
                 while (buffer.TryAcquireWriterLock())
                 {
-                    buffer.ReleaseWriterLock();
                     Write(buffer, 0, 512, 0);
+                    buffer.ReleaseWriterLock();
                     written += 512;
                 }
-                Assert.True(written <= 4096);
+                Assert.Equal(1024, written);
                 Assert.False(buffer.TryAcquireReaderLock(written + 1));
                 Assert.True(buffer.TryAcquireReaderLock(written));
                 buffer.Free(1024);

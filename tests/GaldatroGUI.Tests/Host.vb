@@ -1,0 +1,101 @@
+Imports System.Net
+Imports System.Reflection
+Imports GaldatroGUI
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs a MainForm on its own STA thread with a message loop, as Sub Main does, and lets a test
+''' act on it on that thread.
+''' </summary>
+Friend NotInheritable Class Host
+    Implements IDisposable
+
+    Public Form As MainForm
+    ''' <summary>The WAV file the sound stand-in writes for the reader opened last.</summary>
+    Public Shared ReadOnly Property LastWav As String
+        Get
+            Return Environment.GetEnvironmentVariable("GALDATRO_SOUND_OUT")
+        End Get
+    End Property
+    Private ReadOnly uiThread As Thread
+    Private ReadOnly started As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("GALDATRO_SOUND_OUT", Media.Temp(".wav"))
+        Dim shown As New ManualResetEvent(False)
+        uiThread = New Thread(Sub()
+                                  Form = New MainForm()
+                                  AddHandler Form.Shown, Sub() shown.Set()
+                                  Application.Run(Form)
+                              End Sub)
+        uiThread.SetApartmentState(ApartmentState.STA)
+        uiThread.IsBackground = True
+        uiThread.Start()
+        Assert.True(shown.WaitOne(20000), "the window did not show")
+        ' No start delay unless a test sets one.
+        Ui(Sub() Form.delaySecondsToPlay.Value = 0)
+    End Sub
+
+    Public Sub Ui(action As Action)
+        Form.Invoke(action)
+    End Sub
+
+    Public Function Ui(Of T)(f As Func(Of T)) As T
+        Return CType(Form.Invoke(f), T)
+    End Function
+
+    Public Function WaitFor(condition As Func(Of Boolean), seconds As Double) As Boolean
+        Dim clock = Diagnostics.Stopwatch.StartNew()
+        Do Until Ui(condition)
+            If clock.Elapsed.TotalSeconds > seconds Then Return False
+            Thread.Sleep(50)
+        Loop
+        Return True
+    End Function
+
+    Public ReadOnly Property Log As String
+        Get
+            Return Ui(Function() Form.logWindow.Text)
+        End Get
+    End Property
+
+    ''' <summary>What "ファイルを開く" does once its dialog has given the files.</summary>
+    Public Sub LoadList(ParamArray paths As String())
+        Ui(Sub()
+               Dim t = GetType(MainForm)
+               t.GetField("myMusics", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Form, MusicInfo.CreateList(paths, New String(paths.Length - 1) {}))
+               t.GetMethod("UpdateFileList", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, New Object() {False})
+           End Sub)
+    End Sub
+
+    ''' <summary>Plays the selected item and waits until the list stops by itself.</summary>
+    Public Sub PlayToEnd(seconds As Double)
+        Ui(Sub() Form.playButton.PerformClick())
+        Assert.True(WaitFor(Function() Not Form.playButton.Enabled, 2))
+        Assert.True(WaitFor(Function() Form.playButton.Enabled AndAlso Form.logWindow.Text.Contains("停止"), seconds), Log)
+    End Sub
+
+    ''' <summary>The alert shown over the window, closed; Nothing when there is none.</summary>
+    Public Function CloseAlert() As String
+        Return Ui(Function()
+                      For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                          If f IsNot Form AndAlso f.Text = Application.ProductName Then
+                              Dim text = String.Join(" ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text))
+                              f.DialogResult = DialogResult.OK
+                              Return text
+                          End If
+                      Next
+                      Return Nothing
+                  End Function)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If uiThread.IsAlive Then
+            ' The splash lives 2 seconds and then activates the window: close after it.
+            Thread.Sleep(Math.Max(0, 2500 - CInt(started.ElapsedMilliseconds)))
+            Ui(Sub() Form.Close())
+            Assert.True(uiThread.Join(15000), "the window did not close")
+        End If
+    End Sub
+End Class
