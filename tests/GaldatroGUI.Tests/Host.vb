@@ -76,18 +76,16 @@ Friend NotInheritable Class Host
         Assert.True(WaitFor(Function() Form.playButton.Enabled AndAlso Form.logWindow.Text.Contains("停止"), seconds), Log)
     End Sub
 
-    ''' <summary>The alert shown over the window, closed; Nothing when there is none.</summary>
-    Public Function CloseAlert() As String
-        Return Ui(Function()
-                      For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                          If f IsNot Form AndAlso f.Text = Application.ProductName Then
-                              Dim text = String.Join(" ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text))
-                              f.DialogResult = DialogResult.OK
-                              Return text
-                          End If
-                      Next
-                      Return Nothing
-                  End Function)
+    ''' <summary>
+    ''' Answers the modal alert with Enter through the X server, as a user would, once it shows
+    ''' (its window is titled with Application.ProductName); gives whether one showed within the time.
+    ''' </summary>
+    Public Function AnswerAlert(seconds As Integer) As Boolean
+        Dim title = Text.RegularExpressions.Regex.Escape(Application.ProductName)
+        Dim xdotool = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("timeout",
+            seconds & " xdotool search --sync --name ""^" & title & "$"" windowfocus --sync key Return") With {.UseShellExecute = False})
+        xdotool.WaitForExit()
+        Return xdotool.ExitCode = 0
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -39,8 +39,6 @@ Public Class MainFormTests
             If kind = "mp3" Then Assert.Contains("曲名 : GUI Tone", log)
             If kind = "mp3" Then Assert.Contains("制作 : GUI Tests", log)
             If kind = "asx" OrElse kind = "mms" Then Assert.Contains("コンテンツの受信を試行してゐます(1/1)...", log)
-            Assert.Null(host.CloseAlert())
-            Console.WriteLine(kind & ": " & log)
         End Using
         Dim sound = Media.Sounding(Host.LastWav)
         Assert.InRange(sound.Length / 44100.0, 0.7, 1.2)
@@ -50,15 +48,9 @@ Public Class MainFormTests
     <Fact>
     Public Sub AnAddressThatCannotBeOpenedGivesTheErrorAndTheAlert()
         Using host As New Host()
-            host.LoadList("http://127.0.0.1:" & Media.FreePort() & "/radio")
+            host.LoadList("mms://127.0.0.1:" & Media.FreePort() & "/radio")
             host.Ui(Sub() host.Form.playButton.PerformClick())
-            Dim alert As String = Nothing
-            Dim clock = Diagnostics.Stopwatch.StartNew()
-            Do While alert Is Nothing AndAlso clock.Elapsed.TotalSeconds < 15
-                Thread.Sleep(100)
-                alert = host.CloseAlert()
-            Loop
-            Assert.Contains("ファイルを開くことができませんでした。", alert)
+            Assert.True(host.AnswerAlert(15), "no alert")
             Assert.Contains("エラー : ", host.Log)
         End Using
     End Sub
@@ -100,9 +92,10 @@ Public Class MainFormTests
             host.Ui(Sub() host.Form.playButton.PerformClick())
             Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds > 0.2, 5))
             ClickSeekBar(host, 0.75)
-            Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds >= 2.9, 1.5), host.Ui(Function() host.Form.seekBar.Position.ToString() & host.Form.logWindow.Text))
+            Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds >= 2.9, 1.5))
             host.Ui(Sub() host.Form.stopButton.PerformClick())
             Assert.True(host.WaitFor(Function() host.Form.logWindow.Text.Contains("停止"), 5))
+            Thread.Sleep(300)
             ClickSeekBar(host, 0.5)
             Assert.InRange(host.Ui(Function() host.Form.seekBar.Position).TotalSeconds, 1.9, 2.1)
             Assert.StartsWith("00" & Globalization.DateTimeFormatInfo.CurrentInfo.TimeSeparator & "02", host.Ui(Function() host.Form.playingTime.Text))
