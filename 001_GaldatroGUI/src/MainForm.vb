@@ -662,6 +662,7 @@ Public Class MainForm
         StopByUser()
         ' 疑似的に一時停止を実現する
         If p.Ticks >= 0 Then
+            seekBar.Position = p ' UpdatePlayingTime drops p as the time already shown, and StopX has reset the bar.
             If seekBar.Duration <> TimeSpan.Zero Then
                 UpdatePlayingTime(p, seekBar.Duration)
             Else

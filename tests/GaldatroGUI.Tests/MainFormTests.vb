@@ -61,8 +61,12 @@ Public Class MainFormTests
             host.LoadList(Media.Wav(441, 3))
             host.Ui(Sub() host.Form.playButton.PerformClick())
             Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds > 1, 5))
-            host.Ui(Sub() host.Form.pauseButton.PerformClick())
-            Dim paused = host.Ui(Function() host.Form.seekBar.Position)
+            Dim paused = host.Ui(Function()
+                                     Dim p = host.Form.seekBar.Position
+                                     host.Form.pauseButton.PerformClick()
+                                     Return p
+                                 End Function)
+            Assert.Equal(paused, host.Ui(Function() host.Form.seekBar.Position))
             Assert.True(host.Ui(Function() host.Form.playButton.Enabled AndAlso Not host.Form.pauseButton.Enabled AndAlso Not host.Form.stopButton.Enabled))
             Assert.True(host.WaitFor(Function() host.Form.logWindow.Text.Contains("停止"), 5))
             Thread.Sleep(300)
