@@ -187,6 +187,7 @@ namespace Galdatro {
             long endSegment = long.MaxValue;
             long current = 0;
             long next = 0;
+            bool heard = false;                         // CountDown か最初のデータを書いたか
 
             // 一つのバッファを埋めます。データがなければ無音です。
             Action<long> fill = segment => {
@@ -205,6 +206,7 @@ namespace Galdatro {
                     countDown -= filled;
                     position += filled * realRate;
                     rateOf[index] = realRate;
+                    heard = true;
                 }
                 while (countDown == 0 && filled < bufferBytes && buffer.TryAcquireReaderLock(block)) {
                     try {
@@ -218,7 +220,7 @@ namespace Galdatro {
                         if (!hasData) {
                             if (filled == 0) startOf[index] = position;
                             rateOf[index] = delta;
-                            hasData = true;
+                            hasData = heard = true;
                         }
                         Buffer.MemoryCopy(src, p1 + filled, n, n);
                         buffer.Free(n);
@@ -230,6 +232,9 @@ namespace Galdatro {
                 }
                 for (int i = filled; i < bufferBytes; i++)
                     p1[i] = silence;
+                // 最初のデータが届く前の無音には、知らせる位置がありません。
+                if (!heard)
+                    startOf[index] = double.NaN;
                 soundBuffer->Unlock(p1, n1, p2, n2);
 
                 // 終端まで受け取っていれば、最後のデータを再生し終えた次のバッファで止めます。
@@ -265,6 +270,8 @@ namespace Galdatro {
                         fill(next++);
 
                     double rate = rateOf[index];
+                    if (double.IsNaN(startOf[index]))
+                        continue;
                     TickEventArgs args = new TickEventArgs(
                         new TimeSpan((long)(startOf[index] + (play - index * bufferBytes) * rate)),
                         new TimeSpan((long)Math.Round(rate)));
