@@ -25,13 +25,11 @@ namespace windows.media.streaming
     {
         public MediaKind Kind;
         public tWAVEFORMATEX Audio;
-        public int Width, Height, BitCount;
     }
 
     public static unsafe class quartz
     {
         public const int S_FALSE = 1;
-        public const int E_FAIL = unchecked((int)0x80004005);
         public const int VFW_E_CANNOT_RENDER = unchecked((int)0x80040218);
         public const int VFW_E_INVALID_FILE_FORMAT = unchecked((int)0x8004022F);
         public const int VFW_E_TYPE_NOT_ACCEPTED = unchecked((int)0x8004022A);
@@ -69,7 +67,6 @@ namespace windows.media.streaming
         public int Run() { Graph.SetState(_FilterState.State_Running); return 0; }
         public int Pause() { Graph.SetState(_FilterState.State_Paused); return 0; }
         public int Stop() { Graph.SetState(_FilterState.State_Stopped); return 0; }
-        public int GetState(int msTimeout, _FilterState* state) { *state = Graph.State; return 0; }
     }
 
     public unsafe struct IMediaSeeking
@@ -86,7 +83,6 @@ namespace windows.media.streaming
         }
 
         public int GetDuration(long* pDuration) { *pDuration = Graph.Duration; return 0; }
-        public int GetCurrentPosition(long* pCurrent) { *pCurrent = Graph.Position; return 0; }
     }
 
     public unsafe struct IMediaFilter
@@ -114,7 +110,6 @@ namespace windows.media.streaming
         MediaSample Sample { get { fixed (void* p = &this) return ComObject.Of<MediaSample>(p); } }
 
         public int GetPointer(byte** ppBuffer) { *ppBuffer = (byte*)Sample.data; return 0; }
-        public int GetSize() { return Sample.size; }
         public int GetActualDataLength() { return Sample.length; }
         public int SetActualDataLength(int length) { Sample.length = length; return 0; }
         public int GetTime(long* pTimeStart, long* pTimeEnd) { *pTimeStart = Sample.start; *pTimeEnd = Sample.end; return 0; }
@@ -194,6 +189,7 @@ namespace windows.media.streaming
     sealed class StreamInfo
     {
         internal MediaType Type = new MediaType();
+        internal MediaType Output;  // what the transform (if any) hands the renderer
         internal readonly List<long[]> Chunks = new List<long[]>();
         internal long FrameTicks;   // video: the time of one frame
         internal CTransformFilter Transform;
@@ -216,8 +212,6 @@ namespace windows.media.streaming
         volatile bool stopping;
 
         internal long Duration { get; private set; }
-
-        internal long Position { get { return StreamTime(); } }
 
         internal int AddFilter(CBaseFilter filter)
         {
@@ -250,6 +244,7 @@ namespace windows.media.streaming
                             type = s.Transform.GetOutputType(type);
                             break;
                         }
+                s.Output = type;
                 foreach (CBaseFilter f in filters)
                     if (f is CBaseRenderer && !f.IsConnected && ((CBaseRenderer)f).CheckMediaType(type) == 0)
                     {
@@ -375,8 +370,7 @@ namespace windows.media.streaming
                 sample.start = start;
                 sample.end = end;
                 if (s.Transform == null) return s.Renderer.DoRenderSample(input);
-                tWAVEFORMATEX to = s.Transform.GetOutputType(s.Type).Audio;
-                output = (IMediaSample*)Create(new MediaSample(data.Length / s.Type.Audio.nBlockAlign * to.nBlockAlign));
+                output = (IMediaSample*)Create(new MediaSample(data.Length / s.Type.Audio.nBlockAlign * s.Output.Audio.nBlockAlign));
                 Of<MediaSample>(output).start = start;
                 Of<MediaSample>(output).end = end;
                 int hr = s.Transform.Transform(input, output);
@@ -488,11 +482,7 @@ namespace windows.media.streaming
                         };
                     else
                     {
-                        r.ReadUInt32();
-                        s.Type.Width = r.ReadInt32();
-                        s.Type.Height = r.ReadInt32();
-                        r.ReadUInt16();
-                        s.Type.BitCount = r.ReadUInt16();
+                        r.ReadBytes(16);    // BITMAPINFOHEADER: size, width, height, planes, bit count
                         if (r.ReadUInt32() != 0) throw new InvalidDataException("Compressed video.");
                     }
                 }

@@ -88,21 +88,13 @@ public abstract unsafe class ComObject
     /// <summary>The unmanaged pointer of this object.</summary>
     public void* Pointer { get { return (void*)native; } }
 
-    /// <summary>Whether the object answers QueryInterface for the interface.</summary>
-    protected virtual bool Supports(Guid iid) { return true; }
-
     /// <summary>Runs when the last reference is released.</summary>
     protected virtual void OnFinalRelease() { }
 
+    /// <summary>Every stand-in answers for any interface with itself: its members all reach one object.</summary>
     static int QueryInterfaceImpl(IntPtr self, IntPtr iid, IntPtr ppv)
     {
-        const int E_NOINTERFACE = unchecked((int)0x80004002);
         ComObject obj = Of<ComObject>((void*)self);
-        if (!obj.Supports(*(Guid*)iid))
-        {
-            *(IntPtr*)ppv = IntPtr.Zero;
-            return E_NOINTERFACE;
-        }
         Interlocked.Increment(ref obj.references);
         *(IntPtr*)ppv = self;
         return 0;
