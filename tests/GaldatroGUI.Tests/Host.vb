@@ -78,14 +78,24 @@ Friend NotInheritable Class Host
 
     ''' <summary>
     ''' Answers the modal alert with Enter through the X server, as a user would, once it shows
-    ''' (its window is titled with Application.ProductName); gives whether one showed within the time.
+    ''' (its window is titled with Application.ProductName); gives whether one showed within the time and went away.
     ''' </summary>
     Public Function AnswerAlert(seconds As Integer) As Boolean
-        Dim title = Text.RegularExpressions.Regex.Escape(Application.ProductName)
-        Dim xdotool = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("timeout",
-            seconds & " xdotool search --sync --name ""^" & title & "$"" windowfocus --sync key Return") With {.UseShellExecute = False})
-        xdotool.WaitForExit()
-        Return xdotool.ExitCode = 0
+        Dim search = Function(options As String) " xdotool search --onlyvisible " & options & " --name ""^" & Text.RegularExpressions.Regex.Escape(Application.ProductName) & "$"""
+        Dim run = Function(command As String) As Integer
+                      Dim p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("timeout", command) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                      p.StandardOutput.ReadToEnd()
+                      p.WaitForExit()
+                      Return p.ExitCode
+                  End Function
+        If run(seconds & search("--sync")) <> 0 Then Return False
+        ' Enter may come before the alert's button has the focus: press it until the alert is gone.
+        For i = 1 To 20
+            run("5" & search("") & " windowfocus --sync key Return")
+            Thread.Sleep(250)
+            If run("5" & search("")) <> 0 Then Return True
+        Next
+        Return False
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
