@@ -86,7 +86,8 @@ namespace Galdatro.Tests
                 output.SetFormat(new PCMFormat(44100, 16, 2));
                 output.SetTempo(2);
                 output.Start(new Errors(), end);
-                Feed(output, Media.Tone(44100, 2, 441, 0.9, 0.5), 0, false);
+                // Two seconds of sound: a span long enough for the timing of the events (the position moves through four).
+                Feed(output, Media.Tone(44100, 2, 441, 2, 0.5), 0, false);
                 Assert.True(end.WaitOne(15000), "writing did not end");
 
                 var moving = seen.Where(x => x.Item2 > 0).ToList();
