@@ -19,11 +19,21 @@ Friend NotInheritable Class Host
         End Get
     End Property
     Private ReadOnly uiThread As Thread
-    Private ReadOnly started As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+    ''' <summary>Set once the splash (MainForm.DoSplash) has shown and closed: it invokes the window before it closes.</summary>
+    Private ReadOnly splashEnded As New ManualResetEvent(False)
 
     Public Sub New()
         Environment.SetEnvironmentVariable("GALDATRO_SOUND_OUT", Media.Temp(".wav"))
         Dim shown As New ManualResetEvent(False)
+        ' The splash is the second form open at the start: watch it come and go.
+        With New Thread(Sub()
+                            Do Until Application.OpenForms.Count > 1 : Thread.Sleep(10) : Loop
+                            Do While Application.OpenForms.Count > 1 : Thread.Sleep(10) : Loop
+                            splashEnded.Set()
+                        End Sub)
+            .IsBackground = True
+            .Start()
+        End With
         uiThread = New Thread(Sub()
                                   Form = New MainForm()
                                   AddHandler Form.Shown, Sub() shown.Set()
@@ -101,7 +111,7 @@ Friend NotInheritable Class Host
     Public Sub Dispose() Implements IDisposable.Dispose
         If uiThread.IsAlive Then
             ' The splash lives 2 seconds and then activates the window: close after it.
-            Thread.Sleep(Math.Max(0, 2500 - CInt(started.ElapsedMilliseconds)))
+            Assert.True(splashEnded.WaitOne(20000), "the splash did not close")
             Ui(Sub() Form.Close())
             Assert.True(uiThread.Join(15000), "the window did not close")
         End If
