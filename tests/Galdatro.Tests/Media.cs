@@ -89,15 +89,19 @@ namespace Galdatro.Tests
             return samples;
         }
 
-        /// <summary>Encodes 16-bit samples with lame (the test machine's MP3 encoder), with ID3v2 tags when a title is given.</summary>
+        /// <summary>
+        /// Encodes 16-bit samples with lame (the test machine's MP3 encoder), with ID3v2 tags when a title is given:
+        /// the title, the author and an 8 KB cover picture (JPEG by its first bytes), as music files carry.
+        /// </summary>
         public static string Mp3(short[] samples, int rate, int channels, string title, string author)
         {
-            string wav = Temp(".wav"), mp3 = Temp(".mp3");
+            string wav = Temp(".wav"), mp3 = Temp(".mp3"), cover = Temp(".jpg");
             WriteWav(wav, samples, rate, channels, 16);
-            string tags = title == null ? "" : string.Format("--add-id3v2 --tt \"{0}\" --ta \"{1}\" ", title, author);
+            File.WriteAllBytes(cover, new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(new byte[8192]).ToArray());
+            string tags = title == null ? "" : string.Format("--add-id3v2 --tt \"{0}\" --ta \"{1}\" --ti \"{2}\" ", title, author, cover);
             var lame = Process.Start(new ProcessStartInfo("lame", string.Format("--quiet -b 128 --resample {4} -m {0} {1}\"{2}\" \"{3}\"", channels == 1 ? "m" : "j", tags, wav, mp3, rate / 1000.0)) { UseShellExecute = false });
             lame.WaitForExit();
-            File.Delete(wav);
+            File.Delete(wav); File.Delete(cover);
             Assert.Equal(0, lame.ExitCode);
             return mp3;
         }
