@@ -412,6 +412,14 @@ Public Class MainForm
         End If
     End Sub
 
+    ''' <summary>
+    ''' The output reports until the playing thread has stopped the reader: a report that reaches
+    ''' the UI thread after StopX is dropped, so the bar stays at the start point StopX set.
+    ''' </summary>
+    Private Sub UpdatePlayingTimeWhilePlaying(ByVal position As TimeSpan?, ByVal duration As TimeSpan?)
+        If myPlayingNow Then UpdatePlayingTime(position, duration)
+    End Sub
+
     Public Sub AudioOutput_PositionChanged(ByVal sender As Object, ByVal e As TickEventArgs) Handles myOutput.PositionChanged
         Dim filePosition As TimeSpan = myReader.Metadata.Duration
 
@@ -419,9 +427,9 @@ Public Class MainForm
         If filePosition <> TimeSpan.Zero Then
             ' A Duration of zero is passed as Nothing, so the display uses the form without a
             ' total. This event comes from the output's thread and is queued to the UI thread.
-            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTime), New Object() {e.Position, filePosition})
+            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTimeWhilePlaying), New Object() {e.Position, filePosition})
         Else
-            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTime), New Object() {e.Position, Nothing})
+            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTimeWhilePlaying), New Object() {e.Position, Nothing})
         End If
     End Sub
 

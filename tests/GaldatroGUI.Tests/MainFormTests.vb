@@ -81,6 +81,23 @@ Public Class MainFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub APositionReportArrivingAfterStopDoesNotMoveTheStartPoint()
+        Using host As New Host()
+            host.LoadList(Media.Wav(441, 4))
+            host.Ui(Sub() host.Form.playButton.PerformClick())
+            Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds > 1, 5))
+            ' 停止, then a report the output raised before the playing thread stopped the reader.
+            host.Ui(Sub() host.Form.stopButton.PerformClick())
+            host.Form.AudioOutput_PositionChanged(Nothing, New Galdatro.TickEventArgs(TimeSpan.FromSeconds(3), TimeSpan.Zero))
+            Assert.True(host.WaitFor(Function() host.Form.logWindow.Text.Contains("停止" & vbCrLf), 5))
+            Assert.Equal(TimeSpan.Zero, host.Ui(Function() host.Form.seekBar.Position))
+            host.Ui(Sub() host.Form.playButton.PerformClick())
+            Assert.True(host.WaitFor(Function() host.Form.seekBar.Position > TimeSpan.Zero, 3))
+            Assert.InRange(host.Ui(Function() host.Form.seekBar.Position).TotalSeconds, 0, 1)
+        End Using
+    End Sub
+
     Private Shared Sub ClickSeekBar(host As Host, fraction As Double)
         host.Ui(Sub()
                     Dim bar = host.Form.seekBar
