@@ -97,7 +97,7 @@ namespace Galdatro.Tests
         {
             string wav = Temp(".wav"), mp3 = Temp(".mp3"), cover = Temp(".jpg");
             WriteWav(wav, samples, rate, channels, 16);
-            File.WriteAllBytes(cover, new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(new byte[8192]).ToArray());
+            if (title != null) File.WriteAllBytes(cover, new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(new byte[8192]).ToArray());
             string tags = title == null ? "" : string.Format("--add-id3v2 --tt \"{0}\" --ta \"{1}\" --ti \"{2}\" ", title, author, cover);
             var lame = Process.Start(new ProcessStartInfo("lame", string.Format("--quiet -b 128 --resample {4} -m {0} {1}\"{2}\" \"{3}\"", channels == 1 ? "m" : "j", tags, wav, mp3, rate / 1000.0)) { UseShellExecute = false });
             lame.WaitForExit();
