@@ -175,7 +175,7 @@ Public Class MainForm
             Try
                 Dim list As MusicInfo() = Nothing
                 ' Clears the stop request left by the previous StopX, so only a stop issued for
-                ' this run ends it.
+                ' this run ends it. PlayX has waited for the previous run to end.
                 myBreaker.Reset()
                 ' A reader left open by a pause or a single-item loop is reused, and only the seek
                 ' below is repeated.
@@ -295,6 +295,8 @@ Public Class MainForm
 
     Public Sub PlayX()
         ' 音楽を再生する
+        ' The previous playing thread must see StopX's request before the new one resets it.
+        If myPlayingThread IsNot Nothing Then myPlayingThread.Thread.Join()
         myPlayingNow = True
         playButton.Enabled = False
         pauseButton.Enabled = True
@@ -847,6 +849,7 @@ Public Class MainForm
             .StartPosition = FormStartPosition.CenterScreen
             .TopMost = True
             .Show()
+            .Refresh()
             Thread.Sleep(2000)
             ' The splash form lives on this background thread, so the main form is activated
             ' through Invoke on its own thread.

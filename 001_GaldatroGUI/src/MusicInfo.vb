@@ -133,6 +133,8 @@ Public Class MusicInfo
           ' Online radio
           Return {New MusicInfo(filePath, Nothing)}
         End Try
+        ' Relative refs of a web playlist are resolved against the folder of its address.
+        basePath = New Uri(New Uri(filePath), ".").AbsoluteUri
       End If
 
       ' Line breaks are removed before matching, so tags and titles that wrap across lines still
@@ -173,7 +175,7 @@ Public Class MusicInfo
         Try
           For Each entryref As String In allEntryRefs
             ' A path containing a colon, such as a drive letter or a URL scheme, is used as it is.
-            ' Any other path is resolved against the playlist's folder.
+            ' Any other path is resolved against the playlist's folder or web folder.
             If entryref.Contains(":") Then
               Result.AddRange(ParseASX(entryref, True, visiting))
             Else
@@ -273,12 +275,13 @@ Public Class MusicInfo
     If allLines(0) = "#EXTM3U" Then
       For cnt1 As Integer = 1 To allLines.Count - 1
         songTitle = Nothing
-        ' For example, "#EXTINF:123,My Song" gives the title "My Song", and the counter then moves
-        ' on to the path line that follows.
-        entryMatch = Regex.Match(allLines(cnt1), "#EXTINF\s*:\s*\d+\s*,\s*(.*)")
+        ' For example, "#EXTINF:123,My Song" (or -1 for a stream) gives the title "My Song", and
+        ' the counter then moves on to the path line that follows; a last EXTINF has none.
+        entryMatch = Regex.Match(allLines(cnt1), "#EXTINF\s*:\s*-?\d+\s*,\s*(.*)")
         If entryMatch.Success Then
           songTitle = entryMatch.Groups(1).Value
           cnt1 += 1
+          If cnt1 > allLines.Count - 1 Then Exit For
         End If
         entryMatch = Nothing
 

@@ -98,6 +98,21 @@ Public Class MainFormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub StopThenPlayAtOnceLeavesOnePlaybackThatEndsByItself()
+        Using host As New Host()
+            host.LoadList(Media.Wav(441, 1.5))
+            host.Ui(Sub() host.Form.playButton.PerformClick())
+            Assert.True(host.WaitFor(Function() host.Form.seekBar.Position.TotalSeconds > 0.3, 5))
+            ' 停止 and 再生 inside the playing thread's 100 ms poll.
+            host.Ui(Sub()
+                        host.Form.stopButton.PerformClick()
+                        host.Form.playButton.PerformClick()
+                    End Sub)
+            Assert.True(host.WaitFor(Function() host.Form.playButton.Enabled, 8), host.Log)
+        End Using
+    End Sub
+
     Private Shared Sub ClickSeekBar(host As Host, fraction As Double)
         host.Ui(Sub()
                     Dim bar = host.Form.seekBar
