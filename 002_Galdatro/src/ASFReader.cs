@@ -107,11 +107,12 @@ namespace Galdatro
             }
         }
 
-        /// <summary>リーダを閉じて解放します。</summary>
+        /// <summary>読み取り中なら止めてから、リーダを閉じて解放します。</summary>
         protected override unsafe void DisposeImpl(bool disposing)
         {
             try
             {
+                if (disposing) Stop();
                 if (this.reader != null)
                 {
                     this.reader->Close();

@@ -292,12 +292,13 @@ namespace Galdatro {
         IDirectSoundNotify* notifier;
 
         /// <summary>
-        /// Releases the per-buffer objects first, then the primary buffer, and finally the
-        /// DirectSound device that created them. The base cleanup runs in the finally block, so it
-        /// still happens if a release throws.
+        /// Stops a running writing thread, then releases the per-buffer objects, then the primary
+        /// buffer, and finally the DirectSound device that created them. The base cleanup runs in
+        /// the finally block, so it still happens if a release throws.
         /// </summary>
         protected sealed override void DisposeImpl([MarshalAs(UnmanagedType.U1)] bool disposing) {
             try {
+                if (disposing) Stop();
                 DisposeInner(disposing);
                 ComUtil.TryRelease((IUnknown*)primaryBuffer);
                 primaryBuffer = null;
@@ -399,7 +400,7 @@ namespace Galdatro {
     [Flags]
     public enum ExtendedCPUFeature {
         None = 0,
-        CMPXCHG16B = 0x1000,
+        CMPXCHG16B = 0x2000,
         CNXT_ID = 0x0400,
         TM2 = 0x0100,
         EST = 0x0080,

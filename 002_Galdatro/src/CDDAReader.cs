@@ -31,6 +31,7 @@ namespace Galdatro
 		{
 			try
 			{
+				if (disposing) Stop();
 				IntPtr @event = (IntPtr)pToc;
 
 				if (@event != IntPtr.Zero)

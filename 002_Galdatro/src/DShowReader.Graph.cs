@@ -152,11 +152,12 @@ namespace Galdatro
             _Executer_SetCurrentPosition(this.soundRenderer, seekTo.Ticks);
         }
 
-        /// <summary>グラフを止めて、フィルタとグラフを解放します。</summary>
+        /// <summary>読み取り中なら止めてから、グラフを止めて、フィルタとグラフを解放します。</summary>
         protected override unsafe void DisposeImpl(bool disposing)
         {
             try
             {
+                if (disposing) Stop();
                 if (this.graph != null)
                     SwitchFilterState(new IntPtr(this.graph), _FilterState.State_Stopped);
                 ComUtil.TryRelease((IUnknown*)this.seeker);

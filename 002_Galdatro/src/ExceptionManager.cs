@@ -99,9 +99,8 @@ namespace Galdatro
 			// failing Win32 call, before any other interop call can overwrite it.
 			int error = Marshal.GetLastWin32Error();
 
-			// Only negative codes throw; zero and positive error codes return without an
-			// exception, so the callers below then carry on after a failed call.
-			if (error < 0)
+			// Any error code throws; zero (no error recorded) returns without an exception.
+			if (error != 0)
 			{
 				throw new Win32Exception(error, String.Format("{0} で問題が発生しました。", functionName));
 			}

@@ -108,9 +108,8 @@ namespace Galdatro
 		[return: MarshalAs(UnmanagedType.U1)]
 		public override bool Equals(object obj)
 		{
-			// A non-null object that is not a PCMFormat makes the cast throw InvalidCastException
-			// rather than return false.
-			return (obj == null) ? false : Equals((PCMFormat)obj);
+			// Null or an object of another type is not equal.
+			return (obj is PCMFormat) ? Equals((PCMFormat)obj) : false;
 		}
 
 		/// <summary>

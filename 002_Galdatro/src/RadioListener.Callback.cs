@@ -63,11 +63,12 @@ namespace Galdatro
             this.seekTo = seekTo;
         }
 
-        /// <summary>リーダを閉じ、閉じたことを確かめてから解放します。</summary>
+        /// <summary>読み取り中なら止めてから、リーダを閉じ、閉じたことを確かめてから解放します。</summary>
         protected override unsafe void DisposeImpl(bool disposing)
         {
             try
             {
+                if (disposing) Stop();
                 if (this.reader != null)
                 {
                     this.reader->Close();

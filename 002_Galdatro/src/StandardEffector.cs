@@ -235,9 +235,10 @@ namespace Galdatro
           maxTempoFloor -= 1;
         }
 
-        // Fade buffer capacity in stereo frames at 8 bytes each (two floats): 20,000 × 9 − 1 =
-        // 179,999 frames, 1,439,992 bytes.
-        var maxFadingBufferLength = MaxSectionLength * 9 - 1;
+        // Fade buffer capacity in stereo frames at 8 bytes each (two floats): twice the output less
+        // one section, 2 × 200,000 − 20,000 at the slowest tempo = 20,000 × 19 = 380,000 frames,
+        // 3,040,000 bytes.
+        var maxFadingBufferLength = MaxSectionLength * 19;
         var maxFadingBufferBytes = maxFadingBufferLength * 8;
         // Only address space is reserved here; RecalcBufferLength commits just the bytes the
         // current parameters need.

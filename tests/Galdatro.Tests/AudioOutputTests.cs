@@ -124,5 +124,20 @@ namespace Galdatro.Tests
                 Assert.InRange(Media.Sounding(played, 2, 0).Length, 1, 44100 * 0.28);
             }
         }
+    
+        [Fact]
+        public void DisposingWhileWritingEndsTheWritingThreadFirst()
+        {
+            string wav;
+            var end = new ManualResetEvent(false);
+            var errors = new Errors();
+            AudioOutput output = Media.Output(out wav);
+            output.SetFormat(new PCMFormat(44100, 16, 2));
+            output.Start(errors, end);
+            Thread.Sleep(200);
+            output.Dispose();
+            Assert.True(end.WaitOne(0), "the writing thread was still running");
+            Assert.Empty(errors.List);
+        }
     }
 }

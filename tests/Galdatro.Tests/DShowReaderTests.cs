@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using windows.media.streaming;
 using Xunit;
 
@@ -76,6 +77,23 @@ namespace Galdatro.Tests
             Assert.InRange(frames.Length, 30, 50);
             for (int i = 1; i < frames.Length; i++) Assert.Equal(frames[i - 1] + 400000, frames[i]);
             Assert.InRange(TimeSpan.FromTicks(frames.Last()).TotalSeconds / (left.Length / 44100.0), 1.8, 2.2);
+        }
+
+        [Fact]
+        public void ClosingWhileReadingEndsTheReadingSessionFirst()
+        {
+            string file = Media.Temp(".wav"), wav;
+            Media.WriteWav(file, Media.Tone(44100, 2, 441, 3, 0.5), 44100, 2, 16);
+            var end = new ManualResetEvent(false);
+            using (var effector = new StandardEffector())
+            using (AudioOutput output = Media.Output(out wav))
+            {
+                DShowReader reader = DShowReader.TryOpen(file, effector, output);
+                reader.Start(end);
+                Thread.Sleep(300);
+                reader.Close();
+                Assert.True(end.WaitOne(0), "the reading session was still running");
+            }
         }
 
         [Fact]

@@ -134,7 +134,7 @@ namespace Galdatro.Tests
             using (var effector = new StandardEffector())
             {
                 var settings = new[] { Tuple.Create(1000, 0.5f, 1.3f), Tuple.Create(20000, 0.3f, 0.7f), Tuple.Create(200, 3f, 2f),
-                    Tuple.Create(7777, 0.75f, 0.5f), Tuple.Create(4400, 10f, 1f), Tuple.Create(300, 0.1f, 1.5f), Tuple.Create(4000, 1f, 1f) };
+                    Tuple.Create(7777, 0.75f, 0.5f), Tuple.Create(4400, 10f, 1f), Tuple.Create(300, 0.1f, 1.5f), Tuple.Create(20000, 0.1f, 1f), Tuple.Create(4000, 1f, 1f) };
                 foreach (var s in settings)
                 {
                     effector.SectionLength = s.Item1;
@@ -146,6 +146,13 @@ namespace Galdatro.Tests
                     Assert.InRange(output.Max(), 3000, 32767);
                 }
             }
+        }
+    
+        [Fact]
+        public void AVirtualMemoryCallThatFailsThrows()
+        {
+            // Not a reserved address: VirtualFree fails with a positive Win32 error code.
+            Assert.Throws<System.ComponentModel.Win32Exception>(() => MemoryManager.Release(new IntPtr(4096)));
         }
     }
 }
