@@ -699,7 +699,7 @@ Public Class MainForm
         With myEffector
             ' SectionLength 決定アルゴリズム
             If autoOptimizeSectionLength.Checked Then
-                ' With Tempo 1 the Pow term here matches the one in the divisor on 620, so at
+                ' With Tempo 1 the Pow term here matches the one in the divisor below, so at
                 ' Tempo 1 and Pitch 1 v becomes 1.1 times that term and the result is 4000 * 1.1 =
                 ' 4400, the designer default. Higher Tempo gives longer sections, lower Tempo
                 ' shorter ones.

@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Reflection
 
-''' <summary>Each job of the window, through MainForm as the program joins it (issue 9).</summary>
+''' <summary>Each job of the window, through MainForm as the program joins it.</summary>
 Public Class MainFormTests
     Public Shared ReadOnly Property Kinds As IEnumerable(Of Object())
         Get

@@ -1,4 +1,4 @@
-''' <summary>The program's start (issue 2): the window, the manual button, closing.</summary>
+''' <summary>The program's start: the window, the manual button, closing.</summary>
 Public Class StartTests
     <Fact>
     Public Sub TheWindowShowsItsFourTabsTheManualButtonShowsTheManualAndClosingEnds()
