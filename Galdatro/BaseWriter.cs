@@ -292,15 +292,15 @@ namespace Galdatro
 
     [SpecialName]
     protected virtual void raise_WritingStart(
-    object value0,
-    EventArgs value1
+    object sender,
+    EventArgs e
     )
     {
       // The delegate is copied to a local so that a concurrent remove cannot make it null between
       // the check and the call.
       var eventHandler = writingStart;
       if (eventHandler != null) {
-        eventHandler(value0, value1);
+        eventHandler(sender, e);
       }
     }
 
@@ -317,13 +317,13 @@ namespace Galdatro
 
     [SpecialName]
     protected virtual void raise_WritingStop(
-    object value0,
-    EventArgs value1
+    object sender,
+    EventArgs e
     )
     {
       var eventHandler = writingStop;
       if (eventHandler != null) {
-        eventHandler(value0, value1);
+        eventHandler(sender, e);
       }
     }
   }

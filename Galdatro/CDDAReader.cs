@@ -32,11 +32,11 @@ namespace Galdatro
 			try
 			{
 				if (disposing) Stop();
-				IntPtr @event = (IntPtr)pToc;
+				IntPtr toc = (IntPtr)pToc;
 
-				if (@event != IntPtr.Zero)
+				if (toc != IntPtr.Zero)
 				{
-					Marshal.FreeHGlobal(@event);
+					Marshal.FreeHGlobal(toc);
 					pToc = null;
 				}
 

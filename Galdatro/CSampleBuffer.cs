@@ -50,7 +50,7 @@ namespace Galdatro
 			if (p != null) Marshal.FreeHGlobal(new IntPtr(p));
 		}
 
-		public static CSampleBuffer* CSampleBuffer_cctor(CSampleBuffer* p, uint bufferBytes, uint readableLimit, uint bytesPerSecond)
+		public static CSampleBuffer* CSampleBuffer_ctor(CSampleBuffer* p, uint bufferBytes, uint readableLimit, uint bytesPerSecond)
 		{
 			*p = new CSampleBuffer();
 			p->bufferBytes = bufferBytes;
@@ -61,7 +61,7 @@ namespace Galdatro
 			return p;
 		}
 
-		public static void CSampleBuffer_vectorDeletingDtor(CSampleBuffer* p)
+		public static void CSampleBuffer_dtor(CSampleBuffer* p)
 		{
 			if (p->data != null) MemoryManager.Release(new IntPtr(p->data));
 			if (p->records != null) Marshal.FreeHGlobal(new IntPtr(p->records));

@@ -56,7 +56,7 @@ namespace Galdatro
 		/// <param name="inputBuffer">入力バッファのインスタンス。</param>
 		public EffectorInfo(IEffector effectorThis, SampleBuffer inputBuffer)
 		{
-			bool try0 = false;
+			bool succeeded = false;
 			try
 			{
 				ExceptionManager.ValidateNull(effectorThis, "effectorThis");
@@ -79,13 +79,13 @@ namespace Galdatro
 				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, 0x10000);
 				this.outputBuffer = buffer;
 				this.inputBuffer = inputBuffer;
-				try0 = true;
+				succeeded = true;
 			}
 			finally
 			{
 				// The base cleanup frees whatever was committed before the failure, because
 				// DisposeImpl checks each field for zero or null.
-				if (!try0) base.Dispose(true);
+				if (!succeeded) base.Dispose(true);
 			}
 		}
 
@@ -97,7 +97,7 @@ namespace Galdatro
 		/// <param name="inputBuffer">入力バッファのインスタンス。</param>
 		public EffectorInfo(IEffector effectorThis, IEffector effectorNext, SampleBuffer inputBuffer)
 		{
-			bool try0 = false;
+			bool succeeded = false;
 			try
 			{
 				ExceptionManager.ValidateNull(effectorThis, "effectorThis");
@@ -116,11 +116,11 @@ namespace Galdatro
 				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, maxInputBytes);
 				this.outputBuffer = buffer;
 				this.inputBuffer = inputBuffer;
-				try0 = true;
+				succeeded = true;
 			}
 			finally
 			{
-				if (!try0) base.Dispose(true);
+				if (!succeeded) base.Dispose(true);
 			}
 		}
 

@@ -22,43 +22,43 @@ namespace Galdatro
 		/// <param name="bytesPerSecond">一秒間に読み込むバイト数</param>
 		public unsafe SampleBuffer(int bufferBytes, int readableLimit, int bytesPerSecond)
 		{
-			// try1 tracks whether the whole constructor succeeded; if it is still false in
+			// succeeded tracks whether the whole constructor succeeded; if it is still false in
 			// finally, the base cleanup runs and the exception keeps propagating.
-			bool try1 = false;
+			bool succeeded = false;
 			try
 			{
 				// Raw native storage of 0x4C bytes for the native object, which must match the
-				// size of the native type built on it by CSampleBuffer_cctor.
-				CSampleBuffer* ptr0 = (CSampleBuffer*)APIWrapper.operator_new((uint)0x4C);
-				bool try0 = false;
+				// size of the native type built on it by CSampleBuffer_ctor.
+				CSampleBuffer* storage = (CSampleBuffer*)APIWrapper.operator_new((uint)0x4C);
+				bool constructed = false;
 				try
 				{
 					// When the allocation returns null, sampleBuffer stays null, so later calls
 					// pass a null native pointer and DisposeImpl skips freeing.
-					if (ptr0 != null)
+					if (storage != null)
 					{
-						this.sampleBuffer = APIWrapper.CSampleBuffer_cctor(
-							ptr0,
+						this.sampleBuffer = APIWrapper.CSampleBuffer_ctor(
+							storage,
 							(uint)bufferBytes, (uint)readableLimit, (uint)bytesPerSecond);
-						try0 = true;
+						constructed = true;
 					}
 					else
 					{
 						this.sampleBuffer = null;
-						try0 = true;
+						constructed = true;
 					}
 				}
 				finally
 				{
 					// If the native constructor throws, the raw storage is freed here, so it never
 					// leaks and is never handed to DisposeImpl.
-					if (!try0) APIWrapper.operator_delete((void*)ptr0);
+					if (!constructed) APIWrapper.operator_delete((void*)storage);
 				}
-				try1 = true;
+				succeeded = true;
 			}
 			finally
 			{
-				if (!try1) base.Dispose(true);
+				if (!succeeded) base.Dispose(true);
 			}
 		}
 
@@ -187,13 +187,12 @@ namespace Galdatro
 
 		protected sealed override unsafe void DisposeImpl([MarshalAs(UnmanagedType.U1)] bool disposing)
 		{
-			CSampleBuffer* ptr0 = this.sampleBuffer;
-			if (ptr0 != null)
+			CSampleBuffer* pNative = this.sampleBuffer;
+			if (pNative != null)
 			{
-				CSampleBuffer* pNative = (CSampleBuffer*)ptr0;
 				// Runs the native destructor and then frees the storage separately, matching the
 				// separate operator_new plus constructor used at creation.
-				APIWrapper.CSampleBuffer_vectorDeletingDtor(pNative);
+				APIWrapper.CSampleBuffer_dtor(pNative);
 				APIWrapper.operator_delete((void*)pNative);
 				// Cleared so a repeated DisposeImpl cannot free the same storage twice.
 				this.sampleBuffer = null;

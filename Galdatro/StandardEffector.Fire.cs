@@ -99,7 +99,7 @@ namespace Galdatro
   /// <summary>
   /// エフェクタのネイティブ部分の入り口です。
   /// </summary>
-  internal static unsafe class Module1
+  internal static unsafe class NativeEffector
   {
     /// <summary>
     /// プロセッサの機能ワード (CPUID の EDX) を返します。このランタイムのマネージド コードは
@@ -115,7 +115,7 @@ namespace Galdatro
     /// </summary>
     public static void Fire(int sectionLength, float tempo, float pitch, float volume, int monauralizing, short* source, int inputLength, float* inputBuffer, float* fadingBuffer, int fadingBufferLength, float* mixingBuffer, int mixingBufferLength, int fadingLength, int soloLength, int spacingLength, float* transposingBuffer, int transposedLength, int transposedFadingLength, float* outputBuffer, short* destination, int outputLength)
     {
-      throw new NotSupportedException("SSE のネイティブ ルーチン Module1.Fire は、このビルドには含まれていません。");
+      throw new NotSupportedException("SSE のネイティブ ルーチン NativeEffector.Fire は、このビルドには含まれていません。");
     }
 
     /// <summary>

@@ -222,9 +222,9 @@ namespace Galdatro
       try {
 
         // SSE命令が使用できるかどうかを判定します。 
-        var cpuidOut = Module1.GetCPUFeature();
+        var cpuidOut = NativeEffector.GetCPUFeature();
         // Bit 25 of the value returned by GetCPUFeature is tested; when it is set, Process runs
-        // the native Module1.Fire path, otherwise the managed Fire.
+        // the native NativeEffector.Fire path, otherwise the managed Fire.
         var usingSSE = (int)cpuidOut >> 25 & 1;
         this.usingSSE = usingSSE != 0;
 
@@ -361,11 +361,11 @@ namespace Galdatro
         // Out-of-range values throw; in-range values are rounded down to a multiple of 4 frames,
         // so 4,003 becomes 4,000 (32,000 bytes).
         if (MinSectionLength <= value && value <= MaxSectionLength) {
-          var value100 = (value >> 2) << 2;
-          this.sectionLength = value100;
+          var roundedLength = (value >> 2) << 2;
+          this.sectionLength = roundedLength;
           // Buffer sizes are not recomputed here; RecalcBufferLength must be called before Process
           // uses the new length.
-          this.sectionBytes = value100 << 3;
+          this.sectionBytes = roundedLength << 3;
         } else {
           throw new ArgumentOutOfRangeException("value");
         }
@@ -528,7 +528,7 @@ namespace Galdatro
 
         // The native routine writes into buffers committed by RecalcBufferLength, so the lengths
         // passed here must match the last recalculation.
-        Module1.Fire(sectionLength, tempo, pitch, volume, monauralizing, (short*)source, inputLength, (float*)inputBuffer, (float*)fadingBuffer, fadingBufferLength, (float*)mixingBuffer, mixingBufferLength, fadingLength, soloLength, spacingLength, (float*)transposingBuffer, transposedLength, transposedFadingLength, (float*)outputBuffer, (short*)destination, outputLength);
+        NativeEffector.Fire(sectionLength, tempo, pitch, volume, monauralizing, (short*)source, inputLength, (float*)inputBuffer, (float*)fadingBuffer, fadingBufferLength, (float*)mixingBuffer, mixingBufferLength, fadingLength, soloLength, spacingLength, (float*)transposingBuffer, transposedLength, transposedFadingLength, (float*)outputBuffer, (short*)destination, outputLength);
 
         // nativeコードを終了。 
       } else {
@@ -615,28 +615,28 @@ namespace Galdatro
       // A positive difference means the buffer shrank, and those trailing bytes are decommitted;
       // the handling of zero or negative values is left to SafeDecommit.
       var oldFadingBufferBytesSize = oldFadingBufferBytes - fadingBufferBytes;
-      Module1.SafeDecommit(fadingBuffer, fadingBufferBytes, oldFadingBufferBytesSize);
+      NativeEffector.SafeDecommit(fadingBuffer, fadingBufferBytes, oldFadingBufferBytesSize);
 
       var oldMixingBufferBytesSize = oldMixingBufferBytes - mixingBufferBytes;
-      Module1.SafeDecommit(
+      NativeEffector.SafeDecommit(
        mixingBuffer,
        mixingBufferBytes,
        oldMixingBufferBytesSize);
 
       var oldInputBytesSize = oldInputBytes - inputBytes;
-      Module1.SafeDecommit(
+      NativeEffector.SafeDecommit(
        inputBuffer,
        inputBytes,
        oldInputBytesSize);
 
       var oldOutputBytesSize = oldOutputBytes - outputBytes;
-      Module1.SafeDecommit(
+      NativeEffector.SafeDecommit(
        outputBuffer,
        outputBytes,
        oldOutputBytesSize);
 
       var oldTransposedBytesSize = oldTransposedBytes - transposedBytes;
-      Module1.SafeDecommit(
+      NativeEffector.SafeDecommit(
        transposingBuffer,
        transposedBytes,
        oldTransposedBytesSize);
@@ -769,22 +769,22 @@ namespace Galdatro
       // Fade-out continues from the frame after the solo part, with weight falling from 1 down to
       // 1 / fadingLength.
       var fadingLength2 = this.fadingLength;
-      var writtenLengthRest2 = destination + (writtenLength << 1);
-      var source2 = source + (readLength << 1);
+      var destinationRest = destination + (writtenLength << 1);
+      var sourceRest = source + (readLength << 1);
       if (0 < fadingLength2) {
         var n = 0;
         do {
-          var s1 = *writtenLengthRest2;
+          var s1 = *destinationRest;
           float fadeVolume = fadingLength2 - n;
           var fadeFactor = 1.0f / fadingLength2;
-          var s2 = fadeVolume * *source2 * fadeFactor;
+          var s2 = fadeVolume * *sourceRest * fadeFactor;
 
-          var s3 = *(writtenLengthRest2 + 1);
-          var s4 = fadeVolume * *(source2 + 1) * fadeFactor;
-          *writtenLengthRest2 = (s2) + (s1);
-          *(writtenLengthRest2 + 1) = (s4) + (s3);
-          writtenLengthRest2 += 2;
-          source2 += 2;
+          var s3 = *(destinationRest + 1);
+          var s4 = fadeVolume * *(sourceRest + 1) * fadeFactor;
+          *destinationRest = (s2) + (s1);
+          *(destinationRest + 1) = (s4) + (s3);
+          destinationRest += 2;
+          sourceRest += 2;
           ++n;
           fadingLength2 = this.fadingLength;
         } while (n < fadingLength2);
@@ -825,7 +825,7 @@ namespace Galdatro
           var availableSampleLen = Math.Min(
            remainingSampleLength, remainingSectionSampleLength);
           if (0 < availableSampleLen) {
-            var volumes =
+            var count =
              (uint)availableSampleLen;
             do {
               float sampleVolume = writtenLength;
@@ -836,8 +836,8 @@ namespace Galdatro
 
               ++writtenLength;
               ++readLength;
-              --volumes;
-            } while (0 < volumes);
+              --count;
+            } while (0 < count);
           }
 
           fadingLength = this.fadingLength;
@@ -860,7 +860,7 @@ namespace Galdatro
           var availableSampleLen = Math.Min(
            remainingSampleLength, remainingSectionSampleLength);
           if (0 < availableSampleLen) {
-            var volumes =
+            var count =
              (uint)availableSampleLen;
             writtenLength2 += availableSampleLen;
             do {
@@ -871,8 +871,8 @@ namespace Galdatro
 
               ++writtenLength;
               ++readLength;
-              --volumes;
-            } while (0 < volumes);
+              --count;
+            } while (0 < count);
           }
 
           soloLength = this.soloLength;
@@ -896,7 +896,7 @@ namespace Galdatro
            remainingSampleLength, remainingSectionSampleLength);
 
           if (0 < availableSampleLen) {
-            var volumes =
+            var count =
              (uint)availableSampleLen;
             do {
               var sampleScale1 =
@@ -912,8 +912,8 @@ namespace Galdatro
               ++writtenLength3;
               ++writtenLength;
               ++readLength;
-              --volumes;
-            } while (0 < volumes);
+              --count;
+            } while (0 < count);
           }
 
           fadingLength2 = this.fadingLength;

@@ -24,7 +24,7 @@ namespace Galdatro
 		/// <param name="writer">ライター インスタンス。</param>
 		public WriterInfo(IWriter writer)
 		{
-			bool try0 = false;
+			bool succeeded = false;
 			try
 			{
 				// Checked inside the try so that a null writer still runs the base cleanup before
@@ -32,11 +32,11 @@ namespace Galdatro
 				ExceptionManager.ValidateNull(writer, "writer");
 				this.writer = writer;
 				this.endOfWriting = new ManualResetEvent(false);
-				try0 = true;
+				succeeded = true;
 			}
 			finally
 			{
-				if (!try0) base.Dispose(true);
+				if (!succeeded) base.Dispose(true);
 			}
 		}
 
@@ -56,10 +56,10 @@ namespace Galdatro
 			// ManualResetEvent cleans up its own handle.
 			if (disposing)
 			{
-				ManualResetEvent event0 = this.endOfWriting;
-				if (event0 != null)
+				ManualResetEvent endOfWriting = this.endOfWriting;
+				if (endOfWriting != null)
 				{
-					event0.Close();
+					endOfWriting.Close();
 					this.endOfWriting = null;
 				}
 			}
