@@ -250,18 +250,18 @@ Public Class MainForm
                     If myReader.Metadata.Seekable Then
                         myReader.Seek(myStartPosition)
                     End If
-                    Dim breaker2 As New ManualResetEvent(False)
+                    Dim endOfReading As New ManualResetEvent(False)
                     Try
-                        myReader.Start(breaker2)
+                        myReader.Start(endOfReading)
                         ChangeColorToPlayingMode()
                         ' Bitrate is divided by 1024, for example 131072 is shown as 128.00Kbps.
                         AppendToLog(String.Format("再生中 : {0:0.00}Kbps", Math.Round(myReader.Metadata.Bitrate / 1024, 2)))
 
                         Do
-                            ' Either handle ends playback: breaker2 is handed to the reader, and
+                            ' Either handle ends playback: endOfReading is handed to the reader, and
                             ' myBreaker is set by StopX. A zero timeout plus Sleep makes this a
                             ' 100 ms poll.
-                            Select Case WaitHandle.WaitAny(New ManualResetEvent() {breaker2, myBreaker}, 0, False)
+                            Select Case WaitHandle.WaitAny(New ManualResetEvent() {endOfReading, myBreaker}, 0, False)
                                 Case WaitHandle.WaitTimeout
                                     Thread.Sleep(100)
                                 Case Else
@@ -274,7 +274,7 @@ Public Class MainForm
                             End Select
                         Loop
                     Finally
-                        breaker2.Close()
+                        endOfReading.Close()
                     End Try
                 Else
                     Alert("ファイルを開くことができませんでした。")
@@ -423,13 +423,13 @@ Public Class MainForm
     End Sub
 
     Public Sub AudioOutput_PositionChanged(ByVal sender As Object, ByVal e As TickEventArgs) Handles myOutput.PositionChanged
-        Dim filePosition As TimeSpan = myReader.Metadata.Duration
+        Dim fileDuration As TimeSpan = myReader.Metadata.Duration
 
         ' アクセス権がないスレッドであるための処理。
-        If filePosition <> TimeSpan.Zero Then
+        If fileDuration <> TimeSpan.Zero Then
             ' A Duration of zero is passed as Nothing, so the display uses the form without a
             ' total. This event comes from the output's thread and is queued to the UI thread.
-            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTimeWhilePlaying), New Object() {e.Position, filePosition})
+            BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTimeWhilePlaying), New Object() {e.Position, fileDuration})
         Else
             BeginInvoke(New UpdatePlayingTimeCallback(AddressOf UpdatePlayingTimeWhilePlaying), New Object() {e.Position, Nothing})
         End If

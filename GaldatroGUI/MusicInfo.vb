@@ -156,7 +156,7 @@ Public Class MusicInfo
         fileReader = Nothing
       End If
     End Try
-    Result = New List(Of MusicInfo)
+    result = New List(Of MusicInfo)
 
     If parseEntryref Then
       Dim allEntryRefs As String() = Nothing
@@ -177,9 +177,9 @@ Public Class MusicInfo
             ' A path containing a colon, such as a drive letter or a URL scheme, is used as it is.
             ' Any other path is resolved against the playlist's folder or web folder.
             If entryref.Contains(":") Then
-              Result.AddRange(ParseASX(entryref, True, visiting))
+              result.AddRange(ParseASX(entryref, True, visiting))
             Else
-              Result.AddRange(ParseASX(Path.Combine(BasePath, entryref), True, visiting))
+              result.AddRange(ParseASX(Path.Combine(basePath, entryref), True, visiting))
             End If
           Next entryref
         Finally
@@ -209,11 +209,11 @@ Public Class MusicInfo
     If allEntries IsNot Nothing Then
       For Each entryTxt As String In allEntries
         Dim entryTitle As String = Nothing
-        Dim titleMatch2 As Match = Regex.Match(entryTxt, TitleQuery, RegexOption)
-        If titleMatch2.Success Then
-          entryTitle = titleMatch2.Groups(1).Value
+        Dim entryTitleMatch As Match = Regex.Match(entryTxt, TitleQuery, RegexOption)
+        If entryTitleMatch.Success Then
+          entryTitle = entryTitleMatch.Groups(1).Value
         End If
-        titleMatch2 = Nothing
+        entryTitleMatch = Nothing
 
         Dim refMatchCol As MatchCollection = Regex.Matches(entryTxt, RefQuery, RegexOption)
         If refMatchCol.Count > 0 Then
@@ -228,11 +228,11 @@ Public Class MusicInfo
           Next cnt1
 
           If entryTitle IsNot Nothing Then
-            Result.Add(New MusicInfo(allRefs, entryTitle))
+            result.Add(New MusicInfo(allRefs, entryTitle))
           ElseIf (allTitles IsNot Nothing) AndAlso (allEntries.Length = 1) Then
-            Result.Add(New MusicInfo(allRefs, allTitles))
+            result.Add(New MusicInfo(allRefs, allTitles))
           Else
-            Result.Add(New MusicInfo(allRefs, vbNullString))
+            result.Add(New MusicInfo(allRefs, vbNullString))
           End If
         End If
         refMatchCol = Nothing
@@ -240,7 +240,7 @@ Public Class MusicInfo
       Next entryTxt
     End If
 
-    Return Result.ToArray
+    Return result.ToArray
   End Function
 
   Public Shared Function ParseM3U(ByVal filePath As String) As MusicInfo()
