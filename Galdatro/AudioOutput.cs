@@ -29,7 +29,7 @@ namespace Galdatro {
         /// This is four buffers' worth of input: 4 × 17640 = 70560 bytes.
         /// </summary>
         public override int MaxInputBytes {
-            get { ThrowIfDisposed(); return 70560; }
+            get { ThrowIfDisposed(); return bufferBytes * bufferCount; }
         }
 
         TimeSpan delay;
@@ -177,10 +177,10 @@ namespace Galdatro {
             onWriteNext.CopyTo(handles, 0);
             handles[bufferCount] = GetBreaker();
 
-            double realRate = 10000000.0 / format.AvgBytesPerSec;   // 1 バイトの実時間
+            double realRate = (double)TimeSpan.TicksPerSecond / format.AvgBytesPerSec;   // 1 バイトの実時間
             int block = format.BlockAlign;
             byte silence = (byte)(format.BitsPerSample == 8 ? 0x80 : 0);
-            long countDown = CountDown.Ticks * format.AvgBytesPerSec / 10000000L / block * block;
+            long countDown = CountDown.Ticks * format.AvgBytesPerSec / TimeSpan.TicksPerSecond / block * block;
             double position = -countDown * realRate;    // 次に書くバイトのソース上の位置
             double[] startOf = new double[bufferCount]; // 各バッファの先頭の位置
             double[] rateOf = new double[bufferCount];  // 各バッファの 1 バイトが表すソースの時間

@@ -103,7 +103,7 @@ namespace Galdatro
 			// sectors per second truncates to whole seconds, so 4500 sectors give 60 s.
 			metadata.Duration = new TimeSpan(((next[1] * 4500L) - (current[1] * 4500L) -
 				current[2] * 75L + next[2] * 75L - current[0] * 270000L + next[0] * 270000L -
-				current[3] + next[3]) / 75L * 10000000L);
+				current[3] + next[3]) / 75L * TimeSpan.TicksPerSecond);
 
 			metadata.Seekable = true;
 

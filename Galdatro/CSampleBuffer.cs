@@ -141,7 +141,7 @@ namespace Galdatro
 				if (offset == 0)
 					*ticks = r->ticks;
 				else if (p->bytesPerSecond != uint.MaxValue && r->ticks >= 0 && p->bytesPerSecond > 0)
-					*ticks = r->ticks + (long)(offset * 10000000UL / p->bytesPerSecond);
+					*ticks = r->ticks + (long)(offset * (ulong)TimeSpan.TicksPerSecond / p->bytesPerSecond);
 			}
 			Leave(p);
 			return bytes;

@@ -134,7 +134,7 @@ namespace Galdatro
 				{
 					this.baseTime = GetTime();
 					this.since = this.watch.Elapsed.Ticks;
-					this.rate = delta * (double)this.bytesPerSecond / 10000000.0;
+					this.rate = delta * (double)this.bytesPerSecond / TimeSpan.TicksPerSecond;
 				}
 			}
 

@@ -222,11 +222,9 @@ namespace Galdatro
       try {
 
         // SSE命令が使用できるかどうかを判定します。 
-        var cpuidOut = NativeEffector.GetCPUFeature();
-        // Bit 25 of the value returned by GetCPUFeature is tested; when it is set, Process runs
-        // the native NativeEffector.Fire path, otherwise the managed Fire.
-        var usingSSE = (int)cpuidOut >> 25 & 1;
-        this.usingSSE = usingSSE != 0;
+        // When GetCPUFeature reports SSE, Process runs the native NativeEffector.Fire path, otherwise
+        // the managed Fire.
+        this.usingSSE = (NativeEffector.GetCPUFeature() & CPUFeature.SSE) != 0;
 
         // The literal floors to 9, one below MaxTempo; the check below lowers it again only if it
         // ever equals MaxTempo.
@@ -667,14 +665,12 @@ namespace Galdatro
     )
     {
       // With MEM_RELEASE, VirtualFree requires a size of 0 and frees the whole reservation.
-      const uint MEM_RELEASE = 0x8000;
-
       unsafe {
         // fadingBufferを破棄します。 
         if (fadingBuffer != IntPtr.Zero) {
           // A failed free throws at that point, so the buffers after it stay allocated and their
           // fields remain unchanged.
-          if (APIWrapper.VirtualFree(fadingBuffer, 0, MEM_RELEASE) ==
+          if (APIWrapper.VirtualFree(fadingBuffer, 0, MemoryManager.MEM_RELEASE) ==
            0) {
             ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
           }
@@ -683,7 +679,7 @@ namespace Galdatro
 
         // mixingBufferを破棄します。 
         if (mixingBuffer != IntPtr.Zero) {
-          if (APIWrapper.VirtualFree(mixingBuffer, 0, MEM_RELEASE) ==
+          if (APIWrapper.VirtualFree(mixingBuffer, 0, MemoryManager.MEM_RELEASE) ==
            0) {
             ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
           }
@@ -692,7 +688,7 @@ namespace Galdatro
 
         // inputBufferを破棄します。 
         if (inputBuffer != IntPtr.Zero) {
-          if (APIWrapper.VirtualFree(inputBuffer, 0, MEM_RELEASE) ==
+          if (APIWrapper.VirtualFree(inputBuffer, 0, MemoryManager.MEM_RELEASE) ==
            0) {
             ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
           }
@@ -701,7 +697,7 @@ namespace Galdatro
 
         // outputBufferを破棄します。 
         if (outputBuffer != IntPtr.Zero) {
-          if (APIWrapper.VirtualFree(outputBuffer, 0, MEM_RELEASE) ==
+          if (APIWrapper.VirtualFree(outputBuffer, 0, MemoryManager.MEM_RELEASE) ==
            0) {
             ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
           }
@@ -711,7 +707,7 @@ namespace Galdatro
         // transposingBufferを破棄します。 
         if (transposingBuffer != IntPtr.Zero) {
           if (APIWrapper.VirtualFree(
-           transposingBuffer, 0, MEM_RELEASE) == 0) {
+           transposingBuffer, 0, MemoryManager.MEM_RELEASE) == 0) {
             ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
           }
           transposingBuffer = IntPtr.Zero;

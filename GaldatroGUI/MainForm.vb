@@ -703,7 +703,7 @@ Public Class MainForm
                 ' Tempo 1 and Pitch 1 v becomes 1.1 times that term and the result is 4000 * 1.1 =
                 ' 4400, the designer default. Higher Tempo gives longer sections, lower Tempo
                 ' shorter ones.
-                Dim v As Double = Math.Pow(Math.Log(1 + .Tempo * Math.E), 1.3591409142295225)
+                Dim v As Double = Math.Pow(Math.Log(1 + .Tempo * Math.E), Math.E / 2)
                 Dim adju As Double = v / 10
                 ' The correction runs from +adju at Pitch 1 down to -adju at both ends of
                 ' finePitch's range. For example, Pitch 2 gives 1 - 1 * 2 = -1, and Pitch 0.5
@@ -718,7 +718,7 @@ Public Class MainForm
                 ' RecalcBufferLength reach the effector in auto mode. It fires only when the value
                 ' actually changes. The nested SyncLock there does not block, because Monitor
                 ' locks are reentrant on the same thread.
-                samplesPerProcess.Value = CInt(Fix(v * 4000 / Math.Pow(Math.Log(3.718281828459045), 1.3591409142295225)))
+                samplesPerProcess.Value = CInt(Fix(v * 4000 / Math.Pow(Math.Log(1 + Math.E), Math.E / 2)))
             Else
                 .RecalcBufferLength()
             End If

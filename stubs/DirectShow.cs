@@ -256,7 +256,7 @@ namespace windows.media.streaming
                 if (s.Renderer == null) return quartz.VFW_E_CANNOT_RENDER;
                 s.Renderer.IsConnected = true;
                 if (s.Transform != null) s.Transform.IsConnected = true;
-                long length = s.Type.Kind == MediaKind.Audio ? s.Bytes * 10000000L / s.Type.Audio.nAvgBytesPerSec : s.Chunks.Count * s.FrameTicks;
+                long length = s.Type.Kind == MediaKind.Audio ? s.Bytes * TimeSpan.TicksPerSecond / s.Type.Audio.nAvgBytesPerSec : s.Chunks.Count * s.FrameTicks;
                 Duration = Math.Max(Duration, length);
             }
             return streams.Count > 0 ? 0 : quartz.VFW_E_INVALID_FILE_FORMAT;
@@ -292,7 +292,7 @@ namespace windows.media.streaming
             }
             foreach (StreamInfo s in streams)
                 s.Next = s.Type.Kind == MediaKind.Audio
-                    ? position * s.Type.Audio.nAvgBytesPerSec / 10000000L / s.Type.Audio.nBlockAlign * s.Type.Audio.nBlockAlign
+                    ? position * s.Type.Audio.nAvgBytesPerSec / TimeSpan.TicksPerSecond / s.Type.Audio.nBlockAlign * s.Type.Audio.nBlockAlign
                     : (position + s.FrameTicks - 1) / s.FrameTicks;
             // A running graph re-cues its renderers after a seek: delivery resumes a little later.
             if (state != _FilterState.State_Stopped) StartStreams(100);
@@ -335,9 +335,9 @@ namespace windows.media.streaming
                     {
                         data = Read(file, s, s.Next, piece);
                         if (data.Length == 0) break;
-                        start = s.Next * 10000000L / wf.nAvgBytesPerSec;
+                        start = s.Next * TimeSpan.TicksPerSecond / wf.nAvgBytesPerSec;
                         s.Next += data.Length;
-                        end = s.Next * 10000000L / wf.nAvgBytesPerSec;
+                        end = s.Next * TimeSpan.TicksPerSecond / wf.nAvgBytesPerSec;
                     }
                     else
                     {
@@ -469,7 +469,7 @@ namespace windows.media.streaming
                     s.Type.Kind = type == "vids" ? MediaKind.Video : MediaKind.Audio;
                     r.ReadBytes(16);
                     uint scale = r.ReadUInt32(), rate = r.ReadUInt32();
-                    s.FrameTicks = rate > 0 ? scale * 10000000L / rate : microSecPerFrame * 10;
+                    s.FrameTicks = rate > 0 ? scale * TimeSpan.TicksPerSecond / rate : microSecPerFrame * 10;
                 }
                 else if (id == "strf" || id == "fmt ")
                 {
