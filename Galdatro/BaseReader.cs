@@ -350,13 +350,13 @@ namespace Galdatro
                 if (writer != null)
                 {
                     // The primary writer is compared by reference and cannot be detached singly.
-                    if ((object)writer != (object)primaryWriter)
+                    if (writer != primaryWriter)
                     {
                         for (int i = 0; i < writerList.Count; i++)
                         {
                             WriterInfo info = writerList[i];
 
-                            if ((object)info.Writer == (object)writer)
+                            if (info.Writer == writer)
                             {
                                 // え、いた。消すわ
                                 info.Writer.Stop();

@@ -270,7 +270,7 @@ namespace Galdatro
 				SampleBuffer buffer = this.outputBuffer;
 				if (buffer != null)
 				{
-					((IDisposable)buffer).Dispose();
+					buffer.Dispose();
 					this.outputBuffer = null;
 				}
 			}

@@ -24,11 +24,11 @@ namespace Galdatro
 
 		internal unsafe PCMFormat(tWAVEFORMATEX* pWaveFormat)
 		{
-			// Reads from WAVEFORMATEX byte offsets: nChannels at 2, nSamplesPerSec at 4,
-			// wBitsPerSample at 14; the block size and byte rate are derived again later.
-			samplesPerSec = *(int*)((byte*)pWaveFormat + 4);
-			bitsPerSample = (short)(*(ushort*)((byte*)pWaveFormat + 14));
-			channels = (short)(*(ushort*)((byte*)pWaveFormat + 2));
+			// Reads nChannels, nSamplesPerSec and wBitsPerSample; the block size and byte rate are
+			// derived again later.
+			samplesPerSec = (int)pWaveFormat->nSamplesPerSec;
+			bitsPerSample = (short)pWaveFormat->wBitsPerSample;
+			channels = (short)pWaveFormat->nChannels;
 		}
 
 		/// <summary>
@@ -119,13 +119,13 @@ namespace Galdatro
 		internal unsafe tWAVEFORMATEX* ToWAVEFORMATEX(tWAVEFORMATEX* pWaveFormat)
 		{
 			int blockAlign = (short)(channels * bitsPerSample / 8);
-			*(int*)((byte*)pWaveFormat + 4) = samplesPerSec;				// nSamplesPerSec
-			*(ushort*)((byte*)pWaveFormat + 14) = (ushort)bitsPerSample;	// wBitsPerSample
-			*(ushort*)((byte*)pWaveFormat + 2) = (ushort)channels;			// nChannels
-			*(short*)((byte*)pWaveFormat + 12) = (short)blockAlign;			// nBlockAlign
-			*(int*)((byte*)pWaveFormat + 8) = (short)blockAlign * samplesPerSec;	// nAvgBytesPerSec
-			*(short*)((byte*)pWaveFormat + 0) = 1;							// wFormatTag (WAVE_FORMAT_PCM)
-			*(short*)((byte*)pWaveFormat + 16) = 0;							// cbSize
+			pWaveFormat->nSamplesPerSec = (uint)samplesPerSec;
+			pWaveFormat->wBitsPerSample = (ushort)bitsPerSample;
+			pWaveFormat->nChannels = (ushort)channels;
+			pWaveFormat->nBlockAlign = (ushort)blockAlign;
+			pWaveFormat->nAvgBytesPerSec = (uint)(blockAlign * samplesPerSec);
+			pWaveFormat->wFormatTag = 1;	// WAVE_FORMAT_PCM
+			pWaveFormat->cbSize = 0;
 
 			return pWaveFormat;
 		}

@@ -29,7 +29,7 @@ namespace Galdatro
 			{
 				// Raw native storage of 0x4C bytes for the native object, which must match the
 				// size of the native type built on it by CSampleBuffer_ctor.
-				CSampleBuffer* storage = (CSampleBuffer*)APIWrapper.operator_new((uint)0x4C);
+				CSampleBuffer* storage = (CSampleBuffer*)APIWrapper.operator_new(0x4C);
 				bool constructed = false;
 				try
 				{
@@ -52,7 +52,7 @@ namespace Galdatro
 				{
 					// If the native constructor throws, the raw storage is freed here, so it never
 					// leaks and is never handed to DisposeImpl.
-					if (!constructed) APIWrapper.operator_delete((void*)storage);
+					if (!constructed) APIWrapper.operator_delete(storage);
 				}
 				succeeded = true;
 			}
@@ -193,7 +193,7 @@ namespace Galdatro
 				// Runs the native destructor and then frees the storage separately, matching the
 				// separate operator_new plus constructor used at creation.
 				APIWrapper.CSampleBuffer_dtor(pNative);
-				APIWrapper.operator_delete((void*)pNative);
+				APIWrapper.operator_delete(pNative);
 				// Cleared so a repeated DisposeImpl cannot free the same storage twice.
 				this.sampleBuffer = null;
 			}

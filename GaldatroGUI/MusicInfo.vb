@@ -116,12 +116,12 @@ Public Class MusicInfo
 
     Try
       If System.IO.File.Exists(filePath) Then
-        fileReader = New StreamReader(CType(File.OpenRead(filePath), Stream), System.Text.Encoding.Default)
+        fileReader = New StreamReader(File.OpenRead(filePath), System.Text.Encoding.Default)
         basePath = Path.GetDirectoryName(filePath)
         visitKey = Path.GetFullPath(filePath)
       Else
         Try
-          fileReader = New StreamReader(CType(WebRequest.Create(filePath).GetResponse().GetResponseStream(), Stream), System.Text.Encoding.Default)
+          fileReader = New StreamReader(WebRequest.Create(filePath).GetResponse().GetResponseStream(), System.Text.Encoding.Default)
         Catch webException As WebException When (webException.Status = WebExceptionStatus.ProtocolError)
           If (webException.Response IsNot Nothing) AndAlso (TypeOf webException.Response Is HttpWebResponse) AndAlso (CType(webException.Response, HttpWebResponse).StatusCode = HttpStatusCode.BadRequest) Then
             ' Online radio
@@ -249,7 +249,7 @@ Public Class MusicInfo
     Dim allLines As New List(Of String)
     Dim entryMatch As Match
     Dim songPath As String, songTitle As String
-    Dim fileReader As New StreamReader(CType(File.OpenRead(filePath), Stream), System.Text.Encoding.Default)
+    Dim fileReader As New StreamReader(File.OpenRead(filePath), System.Text.Encoding.Default)
     Try
       songPath = fileReader.ReadLine
       Do While (songPath IsNot Nothing)
