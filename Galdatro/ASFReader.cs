@@ -29,9 +29,7 @@ namespace Galdatro
         /// <summary>指定したファイルを、指定したエフェクタを経由して読み込みます。</summary>
         public static ASFReader TryOpen(string filePath, IEffector effector, IPrimaryWriter writer)
         {
-            IEffector[] es = new IEffector[1];
-            es[0] = effector;
-            return ASFReader.TryOpen(filePath, es, writer);
+            return ASFReader.TryOpen(filePath, new IEffector[] { effector }, writer);
         }
 
         #region OnStart/Stop/SwitchReading...
@@ -77,10 +75,9 @@ namespace Galdatro
         /// </summary>
         private unsafe void ResetStreamAttribute()
         {
-            IntPtr ptr = new IntPtr(reader);
             // Raises MetadataChanged through SetMetadata with attributes read again from the same
             // reader.
-            SetMetadata(GetAttributes(ptr));
+            SetMetadata(GetAttributes(new IntPtr(reader)));
         }
         #endregion
     }

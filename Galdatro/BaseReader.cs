@@ -471,11 +471,8 @@ namespace Galdatro
             {
                 this.metadata = data;
 
-                SingleParamEventArgs<ReaderMetadata> spea = 
-                    new SingleParamEventArgs<ReaderMetadata>(data);
-
                 if (this.MetadataChanged != null)
-                    this.MetadataChanged(this, spea);
+                    this.MetadataChanged(this, new SingleParamEventArgs<ReaderMetadata>(data));
             }
         }
 
@@ -504,8 +501,7 @@ namespace Galdatro
                         bool brk = true;
 
                         // (1) エフェクタの処理（すべての入力が終了している場合を含む）が残ってないか
-                        EffectorInfo[] eis = this.effectors;
-                        foreach (EffectorInfo ei in eis)
+                        foreach (EffectorInfo ei in this.effectors)
                         {
                             if (ei.HasMoreSamples())
                             {
@@ -522,8 +518,7 @@ namespace Galdatro
 
                     // すべてのエフェクタ処理
                     b = false;
-                    EffectorInfo[] eis2 = this.effectors;
-                    foreach(EffectorInfo ei in eis2)
+                    foreach (EffectorInfo ei in this.effectors)
                         b = ei.Process() || b;
 
                     using (AutoLock al = new AutoLock(this.writerList))

@@ -253,8 +253,7 @@ namespace Galdatro
           // GetCurrentThread returns a pseudo-handle that only refers to the calling thread, so it
           // is not closed.
           var thisHandle = new IntPtr(APIWrapper.GetCurrentThread());
-          var threadPriority = THREAD_PRIORITY_TIME_CRITICAL;
-          if (APIWrapper.SetThreadPriority(thisHandle, threadPriority) == 0) {
+          if (APIWrapper.SetThreadPriority(thisHandle, THREAD_PRIORITY_TIME_CRITICAL) == 0) {
             ExceptionManager.ThrowExceptionForWin32("SetThreadPriority");
           }
 

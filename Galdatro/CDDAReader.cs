@@ -88,15 +88,12 @@ namespace Galdatro
 
 		private void ResetStreamAttribute()
 		{
-			int fieldValue = trackNumber;
-			_CDROM_TOC* pTocTemp = pToc;
-
 			ReaderMetadata metadata = new ReaderMetadata();
 			// This is 44100 samples × 16 bits × 2 channels per second.
 			metadata.Bitrate = 1411200;
 
-			byte* current = (byte*)pTocTemp + fieldValue * 8;
-			byte* next = (byte*)pTocTemp + (fieldValue + 1) * 8;
+			byte* current = (byte*)pToc + trackNumber * 8;
+			byte* next = (byte*)pToc + (trackNumber + 1) * 8;
 
 			// Length is the sector difference between this entry and the next: byte 1 counts 4500
 			// sectors, byte 2 counts 75, byte 3 counts 1 and byte 0 counts 270000. Dividing by 75

@@ -39,9 +39,7 @@ namespace Galdatro
         /// <summary>指定したファイルを、指定したエフェクタを経由して読み込みます。</summary>
         public static DShowReader TryOpen(string filePath, IEffector effector, IPrimaryWriter writer)
         {
-            IEffector[] es = new IEffector[1];
-            es[0] = effector;
-            return DShowReader.TryOpen(filePath, es, writer);
+            return DShowReader.TryOpen(filePath, new IEffector[] { effector }, writer);
         }
         #region OnStart/Stop/SwitchReading...
         /// <summary>
@@ -49,9 +47,8 @@ namespace Galdatro
         /// </summary>
         protected sealed override unsafe void OnStartReading()
         {
-            IntPtr p = new IntPtr(graph);
             // Running the filter graph starts delivery of decoded samples into the pipeline.
-            SwitchFilterState(p, _FilterState.State_Running);
+            SwitchFilterState(new IntPtr(graph), _FilterState.State_Running);
         }
 
         /// <summary>
@@ -59,10 +56,9 @@ namespace Galdatro
         /// </summary>
         protected sealed override unsafe void OnStopReading()
         {
-            IntPtr p = new IntPtr(graph);
             // The graph is stopped and the position is returned to the start, so a later Start
             // plays again from the beginning.
-            SwitchFilterState(p, _FilterState.State_Stopped);
+            SwitchFilterState(new IntPtr(graph), _FilterState.State_Stopped);
             _Executer_SetCurrentPosition(soundRenderer, 0);    // 再生位置を先頭に戻す
         }
         #endregion

@@ -67,17 +67,14 @@ namespace Galdatro
 
 				// A 64KB working input area is committed only for the main effector; the secondary
 				// constructor leaves mySrc at zero.
-				IntPtr src = MemoryManager.Commit(0x10000);
-				this.mySrc = src;
+				this.mySrc = MemoryManager.Commit(0x10000);
 				this.effector = effectorThis;
 				// effectOut holds one full effector output, so MaxOutputBytes must be positive for
 				// the commit to succeed.
-				IntPtr effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
-				this.effectOut = effectOut;
+				this.effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
 				// The output buffer holds MaxOutputBytes of input against 64KB reads; Create
 				// rounds its size up to a multiple of 64KB.
-				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, 0x10000);
-				this.outputBuffer = buffer;
+				this.outputBuffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, 0x10000);
 				this.inputBuffer = inputBuffer;
 				succeeded = true;
 			}
@@ -108,13 +105,10 @@ namespace Galdatro
 				this.myTicks = TimeSpan.Zero;
 				this.mySrc = IntPtr.Zero;
 				this.effector = effectorThis;
-				IntPtr effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
-				this.effectOut = effectOut;
-				int maxInputBytes = effectorNext.MaxInputBytes;
+				this.effectOut = MemoryManager.Commit(effectorThis.MaxOutputBytes);
 				// The output buffer is sized by the next stage's MaxInputBytes, since that stage
 				// reads from it.
-				SampleBuffer buffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, maxInputBytes);
-				this.outputBuffer = buffer;
+				this.outputBuffer = SampleBuffer.Create(effectorThis.MaxOutputBytes, effectorNext.MaxInputBytes);
 				this.inputBuffer = inputBuffer;
 				succeeded = true;
 			}
@@ -277,11 +271,9 @@ namespace Galdatro
 
 			// The virtual memory is released on both paths, including from the finalizer, because
 			// it is unmanaged.
-			IntPtr ptr;
 			if (this.mySrc != IntPtr.Zero)
 			{
-				ptr = this.mySrc;
-				int result = APIWrapper.VirtualFree(ptr, 0, MemoryManager.MEM_RELEASE);
+				int result = APIWrapper.VirtualFree(this.mySrc, 0, MemoryManager.MEM_RELEASE);
 				// A failure reported here throws out of Dispose and leaves mySrc set, so the
 				// release is attempted again on the next disposal.
 				if (result == 0) ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
@@ -290,8 +282,7 @@ namespace Galdatro
 
 			if (this.effectOut != IntPtr.Zero)
 			{
-				ptr = this.effectOut;
-				int result = APIWrapper.VirtualFree(ptr, 0, MemoryManager.MEM_RELEASE);
+				int result = APIWrapper.VirtualFree(this.effectOut, 0, MemoryManager.MEM_RELEASE);
 				if (result == 0) ExceptionManager.ThrowExceptionForWin32("::VirtualFree");
 				this.effectOut = IntPtr.Zero;
 			}

@@ -56,9 +56,8 @@ namespace Galdatro
 		private void Writer_Tick(object sender, TickEventArgs e)
 		{
 			ThrowIfDisposed();
-			TimeSpan delta = e.Delta;
 			// Only Delta is forwarded to the clock; Position from the event is not used.
-			APIWrapper.CVideoClock_memorizeTimestamp(this.videoClock, delta.Ticks);
+			APIWrapper.CVideoClock_memorizeTimestamp(this.videoClock, e.Delta.Ticks);
 		}
 
 		/// <summary>

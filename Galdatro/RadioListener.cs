@@ -32,9 +32,7 @@ namespace Galdatro
         }
         public static RadioListener TryOpen(string filePath, IEffector effector, IPrimaryWriter writer)
         {
-            IEffector[] es = new IEffector[1];
-            es[0] = effector;
-            return TryOpen(filePath, es, writer);
+            return TryOpen(filePath, new IEffector[] { effector }, writer);
         }
 
         #region Implementation of M.N.VC {Attribute Reseting and SetSamples}
@@ -43,10 +41,9 @@ namespace Galdatro
         /// </summary>
         private unsafe void ResetStreamAttribute()
         {
-            IntPtr ptr = new IntPtr(reader);
             // Uses the ASF attribute reader, so stream metadata changes during playback reach
             // MetadataChanged subscribers.
-            SetMetadata(ASFReader.GetAttributes(ptr));
+            SetMetadata(ASFReader.GetAttributes(new IntPtr(reader)));
         }
         #endregion
     }

@@ -259,7 +259,6 @@ namespace Galdatro
         maxInputLength = MaxSectionLength;
         var maxInputBytes = maxSectionBytes;
         inputBuffer = MemoryManager.Reserve(maxInputBytes);
-        this.maxInputLength = maxInputLength;
         this.maxInputBytes = maxInputBytes;
 
         // Output frames for the slowest tempo: 20,000 / 0.1 gives 200,000, reserved as 199,999
@@ -313,10 +312,7 @@ namespace Galdatro
       get {
         ThrowIfDisposed();
         // Same float-to-16-bit conversion as MaxInputBytes: bytes × 4 / 8.
-        var result = maxOutputBytes;
-        result <<= 2;
-        result /= 8;
-        return result;
+        return (maxOutputBytes << 2) / 8;
       }
     }
 
@@ -453,8 +449,7 @@ namespace Galdatro
     public PCMFormat GetFormat()
     {
       // Always 16-bit stereo; the first argument is 0, and IsSupported does not check that field.
-      var format = new PCMFormat(0, sizeof(short) * 8, 2);
-      return format;
+      return new PCMFormat(0, sizeof(short) * 8, 2);
     }
 
     /// <summary>
@@ -467,8 +462,7 @@ namespace Galdatro
     {
       // Only the channel count and bit depth are checked, so any value of the other format fields
       // is accepted.
-      var supported = format.Channels == 2 && format.BitsPerSample == sizeof(short) * 8;
-      return supported;
+      return format.Channels == 2 && format.BitsPerSample == sizeof(short) * 8;
     }
 
     /// <summary>
@@ -601,13 +595,12 @@ namespace Galdatro
 
       // Pitch resamples the output: dividing by pitch, rounding up to even. Example: 8,000 / 2 =
       // 4,000 frames.
-      var transposedLength2 = (int)(outputLength / pitch);
-      transposedLength2 += transposedLength2 % 2;
-      transposedLength = transposedLength2;
-      transposedBytes = transposedLength2 * 8;
+      transposedLength = (int)(outputLength / pitch);
+      transposedLength += transposedLength % 2;
+      transposedBytes = transposedLength * 8;
       // The absolute difference between output and transposed lengths, used as the fade length in
       // the transposing buffer.
-      transposedFadingLength = (outputLength >= transposedLength2 ? outputLength - transposedLength2 : transposedLength2 - outputLength);
+      transposedFadingLength = (outputLength >= transposedLength ? outputLength - transposedLength : transposedLength - outputLength);
       transposedFadingBytes = transposedFadingLength * 8;
 
       // A positive difference means the buffer shrank, and those trailing bytes are decommitted;
@@ -895,10 +888,8 @@ namespace Galdatro
             var count =
              (uint)availableSampleLen;
             do {
-              var sampleScale1 =
-               fadingLength - writtenLength3;
               fadingBuffer[writtenLength << 1] =
-               (sampleScale1) *
+               (fadingLength - writtenLength3) *
                  source[readLength << 1] / fadingLength;
               fadingLength2 = this.fadingLength;
               fadingBuffer[(writtenLength << 1) + 1] =
