@@ -727,12 +727,8 @@ namespace Galdatro
           var fadeFactor = 1.0f / fadingLength;
           float fadeVolume = writtenLength;
 
-          var s1 = destination[writtenLength << 1];
-          var s2 = fadeVolume * source[readLength << 1] * fadeFactor;
-          var s3 = destination[(writtenLength << 1) + 1];
-          var s4 = fadeVolume * source[(readLength << 1) + 1] * fadeFactor;
-          destination[writtenLength << 1] = s2 + s1;
-          destination[(writtenLength << 1) + 1] = s4 + s3;
+          destination[writtenLength << 1] += fadeVolume * source[readLength << 1] * fadeFactor;
+          destination[(writtenLength << 1) + 1] += fadeVolume * source[(readLength << 1) + 1] * fadeFactor;
 
           ++writtenLength;
           ++readLength;
@@ -742,14 +738,8 @@ namespace Galdatro
 
       var soloLength = this.soloLength;
       for (var i = 0; i < soloLength; ++i) {
-        var s1 = destination[writtenLength << 1];
-        var s2 = source[readLength << 1];
-        var s3 =
-         destination[(writtenLength << 1) + 1];
-        var s4 =
-         (source[(readLength << 1) + 1]);
-        destination[writtenLength << 1] = (s2) + (s1);
-        destination[(writtenLength << 1) + 1] = (s4) + (s3);
+        destination[writtenLength << 1] += source[readLength << 1];
+        destination[(writtenLength << 1) + 1] += source[(readLength << 1) + 1];
 
         ++writtenLength;
         ++readLength;
@@ -763,15 +753,10 @@ namespace Galdatro
       if (0 < fadingLength2) {
         var n = 0;
         do {
-          var s1 = *destinationRest;
           float fadeVolume = fadingLength2 - n;
           var fadeFactor = 1.0f / fadingLength2;
-          var s2 = fadeVolume * *sourceRest * fadeFactor;
-
-          var s3 = *(destinationRest + 1);
-          var s4 = fadeVolume * *(sourceRest + 1) * fadeFactor;
-          *destinationRest = (s2) + (s1);
-          *(destinationRest + 1) = (s4) + (s3);
+          *destinationRest += fadeVolume * *sourceRest * fadeFactor;
+          *(destinationRest + 1) += fadeVolume * *(sourceRest + 1) * fadeFactor;
           destinationRest += 2;
           sourceRest += 2;
           ++n;
@@ -928,17 +913,8 @@ namespace Galdatro
           writtenLength = startAlign;
           if (startAlign < readLength2) {
             do {
-              var s1 = destination[mixingPosition << 1];
-              var s2 = fadingBuffer[writtenLength << 1];
-              var s3 =
-               destination[(mixingPosition << 1) + 1];
-              var s4 =
-               fadingBuffer[(writtenLength << 1) + 1];
-              destination[mixingPosition << 1] =
-               (s2) + (s1);
-
-              destination[(mixingPosition << 1) + 1] =
-               (s4) + (s3);
+              destination[mixingPosition << 1] += fadingBuffer[writtenLength << 1];
+              destination[(mixingPosition << 1) + 1] += fadingBuffer[(writtenLength << 1) + 1];
               ++mixingPosition;
               ++writtenLength;
             } while (writtenLength < readLength2);
@@ -980,11 +956,11 @@ namespace Galdatro
           var writtenLength = 0;
           if (0 < this.outputLength) {
             do {
-              var s2 =
+              var mono =
                (outputBuffer[(writtenLength << 1) + 1] +
                  outputBuffer[writtenLength << 1]) * volume;
-              outputBuffer[writtenLength << 1] = s2;
-              outputBuffer[(writtenLength << 1) + 1] = s2;
+              outputBuffer[writtenLength << 1] = mono;
+              outputBuffer[(writtenLength << 1) + 1] = mono;
 
               ++writtenLength;
             } while (writtenLength < this.outputLength);
@@ -998,11 +974,11 @@ namespace Galdatro
           var writtenLength = 0;
           if (0 < this.outputLength) {
             do {
-              var s1 =
+              var mono =
                (outputBuffer[writtenLength << 1] -
                  outputBuffer[(writtenLength << 1) + 1]) * volume;
-              outputBuffer[writtenLength << 1] = s1;
-              outputBuffer[(writtenLength << 1) + 1] = s1;
+              outputBuffer[writtenLength << 1] = mono;
+              outputBuffer[(writtenLength << 1) + 1] = mono;
 
               ++writtenLength;
             } while (writtenLength < this.outputLength);
