@@ -389,7 +389,7 @@ namespace Galdatro
             }
         }
 
-        /// <summary>アンマネージドおよびマネージド リソースを解放するか、アンマネージド リソースを解放します。。</summary>
+        /// <summary>アンマネージドおよびマネージド リソースを解放するか、アンマネージド リソースを解放します。</summary>
         protected override void DisposeImpl([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool disposing)
         {
             if (disposing)

@@ -13,7 +13,7 @@ namespace Galdatro
 
         /// <summary>The Sound Renderer.</summary>
         private unsafe CMySoundRenderer* soundRenderer;
-        /// <summary>The PCM Foramt Converter.</summary>
+        /// <summary>The PCM Format Converter.</summary>
         private unsafe CPCMFormatConverter* pcmfConverter;
         /// <summary>The Video Renderer that Null Pointer Reference.</summary>
         private unsafe CNullVideoRenderer* videoDisposer;

@@ -10,7 +10,7 @@ namespace Galdatro
 	public abstract class DisposableObject : IDisposable
 	{
 		/// <summary>
-		/// オブジェクトが解放されたかどうかを格納4します。
+		/// オブジェクトが解放されたかどうかを格納します。
 		/// </summary>
 		private bool disposed;
 		

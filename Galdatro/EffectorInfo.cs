@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
 namespace Galdatro
@@ -228,7 +229,7 @@ namespace Galdatro
 				}
 			}
 
-			System.Collections.Generic.List<WriterInfo> rest = new System.Collections.Generic.List<WriterInfo>();
+			List<WriterInfo> rest = new List<WriterInfo>();
 			foreach (WriterInfo info in writers)
 			{
 				if (!info.Writer.Receive(this.mySrc, this.chunkBytes, this.myTicks))
